@@ -1,0 +1,4 @@
+Public Class AddressParser
+    Public Class Address
+    End Class
+End Class

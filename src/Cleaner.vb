@@ -1,0 +1,2 @@
+Public Module Cleaner
+End Module

@@ -1,0 +1,2 @@
+Public Class ConversionLogWriter
+End Class

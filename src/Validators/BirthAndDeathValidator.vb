@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class BirthAndDeathValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class CustomersValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

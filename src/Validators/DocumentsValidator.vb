@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class DocumentsValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class HistoricalIndexImageValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

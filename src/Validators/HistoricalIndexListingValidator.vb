@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class HistoricalIndexListingValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class ImagesValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class InstrumentsValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

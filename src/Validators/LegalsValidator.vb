@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class LegalsValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

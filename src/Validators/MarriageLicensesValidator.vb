@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class MarriageLicensesValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class RelatedDocsValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

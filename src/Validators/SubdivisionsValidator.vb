@@ -1,0 +1,8 @@
+Namespace Validators
+
+    Public Class SubdivisionsValidator
+        Inherits ValidatorBase
+
+    End Class
+
+End Namespace

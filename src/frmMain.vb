@@ -1,0 +1,2 @@
+Public Class frmMain
+End Class
