@@ -1,8 +1,24 @@
+Imports ConversionStorage.Domain
+
 Namespace Validators
 
+    ''' <summary>A link from a document to another, by ID or (when that one was not converted) by number.</summary>
     Public Class RelatedDocsValidator
         Inherits ValidatorBase
 
+        Private ReadOnly related As New RelatedDocument
+
+        Public Sub setDocID(value As Integer)
+            related.DocID = value
+        End Sub
+
+        Public Sub setRelatedDocNumber(value As String)
+            related.RelatedDocNumber = Fit(value, 50)
+        End Sub
+
+        Public Function Validate() As RelatedDocument
+            Return related
+        End Function
     End Class
 
 End Namespace

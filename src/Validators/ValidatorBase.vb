@@ -66,6 +66,30 @@ Namespace Validators
             Return 0
         End Function
 
+        ''' <summary>Trims a value that comes without logs and cuts it to the column size.</summary>
+        Protected Shared Function Fit(value As String, maxLength As Integer) As String
+            Dim text As String = Trim(value & String.Empty)
+            If text.Length > maxLength Then Return text.Substring(0, maxLength)
+            Return text
+        End Function
+
+        ''' <summary>Runs a one-value query (parameter @value) on con; the first column of the first row as an ID, 0 when there is none.</summary>
+        Protected Shared Function LookupID(con As SqlClient.SqlConnection, sql As String, value As String) As Integer
+            Using cmd As New SqlClient.SqlCommand(sql, con)
+                cmd.Parameters.AddWithValue("@value", value)
+                Dim result As Object = cmd.ExecuteScalar()
+                If result Is Nothing OrElse IsDBNull(result) Then Return 0
+                Return CInt(result)
+            End Using
+        End Function
+
+        ''' <summary>text with line added as a new line (an empty line adds nothing).</summary>
+        Protected Shared Function AddLine(text As String, line As String) As String
+            If String.IsNullOrEmpty(line) Then Return text
+            If String.IsNullOrEmpty(text) Then Return line
+            Return text & Environment.NewLine & line
+        End Function
+
     End Class
 
 End Namespace
