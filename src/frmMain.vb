@@ -5,8 +5,8 @@ Imports System.IO
 
 Public Class frmMain
 
-    ' Names of the connections opened during the current run (each is opened when a conversion first needs it).
-    Private openNames As New HashSet(Of String)
+    ' Connections tried in the current run: name -> Nothing when open, else why it could not be opened.
+    Private openState As New Dictionary(Of String, String)
 
     Private Function SettingBoxes() As Dictionary(Of String, TextBox)
         Return New Dictionary(Of String, TextBox) From {
@@ -85,16 +85,18 @@ Public Class frmMain
         RunConversions()
     End Sub
 
-    ' Opens a connection the first time a conversion of this run asks for it.
-    Private Function Opened(Of T)(what As String, open As Action, con As T) As T
-        If Not openNames.Contains(what) Then
+    ' Opens a connection the first time a conversion of this run asks for it; a failure is kept for the run.
+    Private Function Opened(Of T)(what As String, server As String, open As Action, con As T) As T
+        If Not openState.ContainsKey(what) Then
             Try
+                If String.IsNullOrEmpty(server) Then Throw New ApplicationException("no server or connection string is set")
                 open()
+                openState(what) = Nothing
             Catch ex As Exception
-                Throw New ApplicationException("cannot open the " & what & " connection: " & ex.Message, ex)
+                openState(what) = "cannot open the " & what & " connection: " & ex.Message
             End Try
-            openNames.Add(what)
         End If
+        If openState(what) IsNot Nothing Then Throw New ApplicationException(openState(what))
         Return con
     End Function
 
@@ -104,7 +106,7 @@ Public Class frmMain
         Dim s = My.Settings
         Dim conSrc As OleDbConnection = Nothing, conImg As OleDbConnection = Nothing, conDestOle As OleDbConnection = Nothing
         Dim conText As OdbcConnection = Nothing, conDest As SqlConnection = Nothing
-        openNames.Clear()
+        openState.Clear()
         btnConvert.Enabled = False
         Try
             conSrc = New OleDbConnection("Provider=SQLOLEDB;Data Source=" & s.SourceServer & ";Initial Catalog=" & s.SourceData)
@@ -113,11 +115,12 @@ Public Class frmMain
             conDest = New SqlConnection(DestConnectionString())
             conDestOle = New OleDbConnection("Provider=SQLOLEDB;" & DestConnectionString())
             ConversionStorage.Database.ConnectionString = conDest.ConnectionString
-            Dim src = Function() Opened("source", Sub() conSrc.Open(), conSrc)
-            Dim img = Function() Opened("source image", Sub() conImg.Open(), conImg)
-            Dim txt = Function() If(USE_SOURCE_TEXT_FILE, Opened("source text", Sub() conText.Open(), conText), conText)
-            Dim dest = Function() Opened("destination", Sub() conDest.Open(), conDest)
-            Dim destOle = Function() Opened("destination (OLE DB)", Sub() conDestOle.Open(), conDestOle)
+            Dim src = Function() Opened("source", s.SourceServer, Sub() conSrc.Open(), conSrc)
+            Dim img = Function() Opened("source image", s.SourceImageServer, Sub() conImg.Open(), conImg)
+            Dim txt = Function() If(USE_SOURCE_TEXT_FILE, Opened("source text", s.SourceText, Sub() conText.Open(), conText), conText)
+            Dim dest = Function() Opened("destination", s.DestServer, Sub() conDest.Open(), conDest)
+            Dim destOle = Function() Opened("destination (OLE DB)", s.DestServer, Sub() conDestOle.Open(), conDestOle)
+            If lstConversions.CheckedItems.Count = 0 Then WriteLogEntry("No conversion is checked.")
             For i As Integer = 0 To lstConversions.Items.Count - 1
                 If Not lstConversions.GetItemChecked(i) Then Continue For
                 Dim name As String = lstConversions.Items(i).ToString()
