@@ -14,8 +14,7 @@ Friend Class TdsSession
 
     Public Sub New(client As TcpClient, dataFolder As String, Optional catalogName As String = "master")
         Me.Client = client : Data = dataFolder : W = New BinaryWriter(Out, Encoding.Unicode)
-        If client IsNot Nothing Then S = client.GetStream()
-        Cat = Catalog.Open(dataFolder, catalogName)
+        If client IsNot Nothing Then S = client.GetStream() Else Cat = Catalog.Open(dataFolder, catalogName)
     End Sub
 
     ''' <summary>Runs one statement (tokens) in the current catalog; Nothing for one that is only accepted.</summary>
