@@ -696,7 +696,7 @@ Partial Module modMain
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, _
                                If((ex.InnerException IsNot Nothing), ex.InnerException.ToString(), String.Empty), _
                                 "Exception occurred writing subdivision", _
-                                ConversionSections.Customers.ToString(), EventType.Exception.ToString())
+                                ConversionSections.Subdivisions.ToString(), EventType.Exception.ToString())
         End Try
 
     End Sub
