@@ -407,7 +407,6 @@ Partial Module modMain
             doc = getExistingDocument(dt_Doc)
             ' A document number not found in the destination is skipped.
             If (Not IsNothing(doc)) Then
-                doc.Notes = "Test"
                 doc.DateModified = Now
                 DataController.Documents.UpdateDocument(doc)
             End If

@@ -55,6 +55,7 @@ Partial Module modMain
                 bkNum = bk & "-" & pg
             End If
 
+            clog.DocNumber = bkNum
             validator.setDocNumber(bkNum)
             validator.setBook(bk, logs, clog)
             validator.setPage(pg, logs, clog)
