@@ -445,8 +445,9 @@ Partial Module modMain
 
             lotsList = New List(Of String)()
             lotsList = UtilImage.GetLotRange(lotFrom, lotTo)
-            If lotsList.Count > 0 Then
-            Else
+            ' A lot range gives one legal per lot; a row without one gives one legal with its raw lot.
+            If lotsList.Count = 0 Then lotsList.Add(Nothing)
+            For Each rangeLot As String In lotsList
 
                 newLegal = New LegalsValidator
                 instrNum = GlobalMethods.GetDataField(dr, "InstrID")
@@ -456,10 +457,11 @@ Partial Module modMain
                 newLegal.setDocID(newDocId)
                 lot = ""
 
-                ' The stored lot is the raw LotFrom value with its dashes kept.
+                ' Without a lot range, the stored lot is the raw LotFrom value with its dashes kept.
                 If Not IsDBNull(dr("LotFrom")) Then
                     lot = GlobalMethods.GetDataField(dr, "LotFrom")
                 End If
+                If rangeLot IsNot Nothing Then lot = rangeLot
 
                 newLegal.setSubdivisionID(GlobalMethods.GetSubIDByCode(conDest, GlobalMethods.GetDataField(dr, legalSubdivisionField)))
                 newLegal.setBlock(GlobalMethods.GetDataField(dr, legalBlockField), True, logs, conversionLog)
@@ -543,7 +545,7 @@ Partial Module modMain
                 If Not IsNothing(legalRecord) Then
                     legals.StoreLegal(legalRecord)
                 End If
-            End If
+            Next
         Catch ex As Exception
             ConversionLogWriter.LogException(newDocId, instrNum, GlobalMethods.ConversionSections.Legals, "Exception occurred while writing legal record", ex, GlobalMethods.EventType.Exception)
         End Try

@@ -16,7 +16,9 @@ Namespace Validators
             related.RelatedDocNumber = Fit(value, 50)
         End Sub
 
+        ''' <summary>The link, or Nothing when it starts at no converted document (DocID 0).</summary>
         Public Function Validate() As RelatedDocument
+            If related.DocID = 0 Then Return Nothing
             Return related
         End Function
     End Class
