@@ -65,6 +65,7 @@ Partial Module modMain
             ' The new document ID is needed before the pending logs are flushed, because those
             ' logs have no DocID until now.
             docID = InsertDocRecord(conDest, newDoc)
+            If docID > 0 Then ConversionStorage.DataController.DocumentInstruments.StoreDocumentInstrument(doc.ValidateDocInstrument(docID))
 
             ' Logs gathered so far are stamped with the document ID, stored, then cleared.
             ' Clearing keeps them from being stored a second time and lets later entries start
