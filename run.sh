@@ -19,13 +19,14 @@ case "${1:-}" in
 test)
     dotnet build tests/WelvoVio.Tests.vbproj -nologo -v q
     runner=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+    log=$(mktemp)
     set +e
-    xvfb-run -a mono "$runner" tests/bin/Debug/net48/WelvoVio.Tests.dll -noshadow | tee /tmp/welvovio-tests.log
+    xvfb-run -a mono "$runner" tests/bin/Debug/net48/WelvoVio.Tests.dll -noshadow | tee "$log"
     rc=${PIPESTATUS[0]}
     set -e
     # The summary line that CI reads: "N passed, N failed".
     awk '/Total: /{gsub(",",""); for(i=1;i<=NF;i++){if($i=="Total:")t=$(i+1); if($i=="Failed:")f=$(i+1); if($i=="Errors:")e=$(i+1)}}
-         END{print "tests: " (t-f-e) " passed, " (f+e) " failed"}' /tmp/welvovio-tests.log
+         END{print "tests: " (t-f-e) " passed, " (f+e) " failed"}' "$log"
     exit "$rc"
     ;;
 start)
