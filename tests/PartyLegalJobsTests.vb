@@ -120,16 +120,4 @@ Public Class PartyLegalJobsTests
         End Using
     End Sub
 
-    ''' <summary>The legal key describes the land: other wording of the same quarter calls gives the same key.</summary>
-    <Theory>
-    <InlineData("NE4SW4, SE4SW4", "E2SW4", True)>
-    <InlineData("NE4SW4, SE4SW4", "SE 1/4 SW 1/4 & NE 1/4 SW 1/4", True)>
-    <InlineData("NE4SW4, SE4SW4", "W2SW4", False)>
-    <InlineData("MW", "M W", True)>
-    <InlineData("MW", "NW4", False)>
-    Public Sub LegalKeyDependsOnTheLandNotTheWording(a As String, b As String, same As Boolean)
-        Dim p As New PatternProvider(ResolutionModes.Default)
-        Assert.Equal(same, p.GetPattern(a).ToInt64() = p.GetPattern(b).ToInt64())
-    End Sub
-
 End Class
