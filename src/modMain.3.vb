@@ -83,8 +83,10 @@ Partial Module modMain
             ' Source files not found on disk are skipped without notice.
             If (File.Exists(sSourceFolder & imgName)) Then
                 Dim frmImg As Bitmap
-                frmImg = Bitmap.FromFile(srcCleansed & srcFolder & "\" & imgName)
+                Dim fs As FileStream = File.OpenRead(srcCleansed & srcFolder & "\" & imgName)
+                frmImg = Bitmap.FromStream(fs)
                 Dim iFrames As Integer = frmImg.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
+                frmImg.Dispose() : fs.Dispose()
                 If (iFrames > 1) Then
                     ' The loop below expects the split pages in the source folder, named
                     ' <base>-NNNN.tif and numbered from iPages upward. These page files are always

@@ -47,20 +47,20 @@ Partial Module modMain
             imgDocID = String.Empty
             docID = 0
             attachmentID = String.Empty
+            If Not String.IsNullOrEmpty(sImageDocumentNumField) Then
+                imgDocID = GetDataField(dr, sImageDocumentNumField)
+                If imgDocTypeID = "RODSVQ" Then
+                    deptID = GetDepartmentID(conDest, "SVQ")
+                    ' Val drops leading zeros and anything after the leading digits, so
+                    ' "00123" is looked up as "123".
+                    docID = GetDocID(conDest, Val(imgDocID & "").ToString, deptID)
+                Else
+                    docID = GetKeyId(conDest, imgDocID, "Recording")
+                End If
+            End If
             ' Either the saved setting or the form field set to "Yes" selects the pre-split
             ' layout, where each document has its own folder of single-page files.
             If My.Settings.SplitTiffsInAdvance = "Yes" Or frmMain.txtTiffsSplit.Text = "Yes" Then
-                If Not String.IsNullOrEmpty(sImageDocumentNumField) Then
-                    imgDocID = GetDataField(dr, sImageDocumentNumField)
-                    If imgDocTypeID = "RODSVQ" Then
-                        deptID = GetDepartmentID(conDest, "SVQ")
-                        ' Val drops leading zeros and anything after the leading digits, so
-                        ' "00123" is looked up as "123".
-                        docID = GetDocID(conDest, Val(imgDocID & "").ToString, deptID)
-                    Else
-                        docID = GetKeyId(conDest, imgDocID, "Recording")
-                    End If
-                End If
                 ' "/" cannot appear in a Windows folder or file name, so "123/45" becomes "123-45"
                 ' before it is used as folder name and file prefix.
                 If imgDocID.Contains("/") Then
@@ -197,6 +197,8 @@ Partial Module modMain
                         fileName = fileName.Substring(fileName.LastIndexOf("\") + 1, fileName.Length - (fileName.LastIndexOf("\") + 1))
                     End If
                     images.setFileName(fileName)
+                    images.setPageNumber(GetDocPages(conDest, docID) + 1)
+                    imgList.Add(images.Validate)
                 End If
             Else
                 Dim pgnumber As Integer = 0
@@ -223,8 +225,10 @@ Partial Module modMain
             ' branch below.
             If File.Exists(src & fileName) Then
                 If My.Settings.SplitTiffsInAdvance <> "Yes" And frmMain.txtTiffsSplit.Text <> "Yes" Then
-                    Dim tiff As Bitmap = Bitmap.FromFile(src & fileName)
+                    Dim fs As FileStream = File.OpenRead(src & fileName)
+                    Dim tiff As Bitmap = Bitmap.FromStream(fs)
                     Dim totalFrames As Integer = tiff.GetFrameCount(FrameDimension.Page)
+                    tiff.Dispose() : fs.Dispose()
                     If totalFrames > 1 Then
                         Dim t As New ZENRATORImaging.TIFFUtility
                         ' New pages are numbered after those already registered for the document.
@@ -234,7 +238,7 @@ Partial Module modMain
                         t.SplitMultiPageTiff(src & fileName, imgDocID, startPage, src)
 
                         For index As Integer = startPage To startPage + (totalFrames - 1)
-                            Dim imgFileName As String = imgDocID & index.ToString.PadLeft(4, "0") & ".tif"
+                            Dim imgFileName As String = imgDocID & "-" & index.ToString.PadLeft(4, "0") & ".tif"
                             Dim redacted As Integer = 0
                             If IsRestrictedInstrument(conDest, instrumentid) Then redacted = 1
                             Dim imgs3 As New ImagesValidator
@@ -246,15 +250,12 @@ Partial Module modMain
                             Dim imges As New Domain.Image
                             imges = imgs3.Validate
                             If Not IsNothing(imges) Then _
-                                SetAndMoveImages(imges, src & fileName, destPath & lRelPath, conDest, cpymv)
+                                SetAndMoveImages(imges, src, destPath & lRelPath, conDest, cpymv)
                         Next
 
-                        ' The bitmap must be disposed before the delete, because Bitmap.FromFile
-                        ' keeps the file open until then.
-                        tiff.Dispose()
                         If cpymv = CopyOrMoveImage.Move Then File.Delete(src & fileName)
                     Else
-                        SetAndMoveImages(imgList, src & fileName, destPath & lRelPath, conDest, cpymv)
+                        SetAndMoveImages(imgList, src, destPath & lRelPath, conDest, cpymv)
                         ' The source folder is removed only when nothing is left in it, as after a
                         ' move.
                         If dir2.GetFiles.Count = 0 Then dir2.Delete()
@@ -387,6 +388,7 @@ Partial Module modMain
                     nImgDT.Rows.Add(nRow)
                 Else
                     If Not indID = origDocNumber Then WriteConversionLog(0, origDocNumber, String.Empty, String.Empty, String.Empty, String.Empty, "No document found for redaction on " & origDocNumber, "Redactions", EventType.Exception.ToString)
+                    indID = origDocNumber
                 End If
                 lastImageName = docNumber
             Catch ex As Exception
@@ -396,7 +398,7 @@ Partial Module modMain
         Loop
         ' Writes the rectangles of the final page, which the change check inside the loop never
         ' reaches.
-        res.WriteRedactions(fileName, nImgDT)
+        If Not String.IsNullOrEmpty(fileName) Then res.WriteRedactions(fileName, nImgDT)
         dr.Close()
         cmdDest.Dispose()
         cmdSrc.Dispose()

@@ -20,6 +20,7 @@ Public Class TIFFUtility
     Public Sub SplitMultiPageTiff(ByVal multiPageFile As String, ByVal docNumber As String, ByVal destinationPath As String, ByVal annHandler As AnnotationHandler)
         Dim tiffFile As String
         Dim bm As Bitmap = Nothing
+        Dim fs As FileStream = Nothing
         Dim intNumPages As Integer
         Dim ep As New EncoderParameters(1)
         Dim tiffInfo As ImageCodecInfo = Nothing
@@ -39,7 +40,8 @@ Public Class TIFFUtility
         ' A missing source file is skipped without any log entry.
         If File.Exists(multiPageFile) Then
             Try
-                bm = DirectCast(Bitmap.FromFile(multiPageFile), Bitmap)
+                fs = File.OpenRead(multiPageFile)
+                bm = DirectCast(Bitmap.FromStream(fs), Bitmap)
             Catch ex As Exception
                 frmMain.WriteLogEntry(docNumber & "> could not open file " & multiPageFile & ". Unable to convert image.")
             End Try
@@ -57,16 +59,20 @@ Public Class TIFFUtility
                     'here is where we will build the annotation map xmp packet
                     If Not annHandler Is Nothing Then annHandler.Invoke(bm, docNumber, i)
 
-                    bm.Save(destinationPath & tiffFile, tiffInfo, ep)
+                    ' Saved from a copy of the selected frame: libgdiplus writes every frame of bm.
+                    Using pageFile As New FileStream(destinationPath & tiffFile, FileMode.Create), page As New Bitmap(bm)
+                        page.Save(pageFile, tiffInfo, ep)
+                    End Using
                 Next
-                ' FromFile keeps the source file open until the bitmap is disposed.
-                bm.Dispose()
+                ' The stream stays open until the bitmap is disposed.
+                bm.Dispose() : fs.Dispose()
             End If
         End If
     End Sub
     Public Sub SplitMultiPageTiff(ByVal multiPageFile As String, ByVal docNumber As String, ByVal startPage As Integer, ByVal destinationPath As String)
         Dim tiffFile As String
         Dim bm As Bitmap = Nothing
+        Dim fs As FileStream = Nothing
         Dim intNumPages As Integer
         Dim ep As New EncoderParameters(1)
         Dim tiffInfo As ImageCodecInfo = Nothing
@@ -84,7 +90,8 @@ Public Class TIFFUtility
 
         If File.Exists(multiPageFile) Then
             Try
-                bm = DirectCast(Bitmap.FromFile(multiPageFile), Bitmap)
+                fs = File.OpenRead(multiPageFile)
+                bm = DirectCast(Bitmap.FromStream(fs), Bitmap)
             Catch ex As Exception
                 frmMain.WriteLogEntry(docNumber & "> could not open file " & multiPageFile & ". Unable to convert image.")
             End Try
@@ -92,16 +99,18 @@ Public Class TIFFUtility
             If bm IsNot Nothing Then
                 intNumPages = bm.GetFrameCount(FrameDimension.Page)
                 For i = 1 To intNumPages
-                    tiffFile = docNumber & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
+                    tiffFile = docNumber & "-" & (startPage + i - 1).ToString.PadLeft(4, "0"c) & ".tif"
 
                     bm.SelectActiveFrame(FrameDimension.Page, i - 1)
                     ' Unlike the other overload, the destination folder is created on demand.
                     If Not Directory.Exists(destinationPath) Then
                         Directory.CreateDirectory(destinationPath)
                     End If
-                    bm.Save(destinationPath & "\" & tiffFile, tiffInfo, ep)
+                    Using pageFile As New FileStream(destinationPath & "\" & tiffFile, FileMode.Create), page As New Bitmap(bm)
+                        page.Save(pageFile, tiffInfo, ep)
+                    End Using
                 Next
-                bm.Dispose()
+                bm.Dispose() : fs.Dispose()
             End If
         End If
     End Sub
