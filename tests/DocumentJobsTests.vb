@@ -38,11 +38,6 @@ Public Class DocumentJobsTests
         h.Sql.WriteTextFile("Text", "Instrument Mapping.csv", "OldCode,NewCode" & vbLf & "D,WD" & vbLf & "L.STL,lien" & vbLf)
     End Sub
 
-    ''' <summary>A query's rows, each as its values joined by "|".</summary>
-    Public Shared Function Rows(h As JobHarness, query As String) As String()
-        Return h.Dest(query).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToArray()
-    End Function
-
     Private Const DocInstrumentsQuery As String = "SELECT d.DocNumber, i.Code, di.Book, di.Page FROM DocInstruments di JOIN Documents d ON d.DocID = di.DocID JOIN Instruments i ON i.InstrumentID = di.InstrumentID ORDER BY di.DocID"
 
     <Fact>
@@ -53,16 +48,16 @@ Public Class DocumentJobsTests
             Assert.Equal({"5-7|1|3/8/2001 12:00:00 AM|||||||", "12-34|1|3/5/2001 10:15:00 AM|Abc Title|Ann Lee|1 Main St|Salem|First deed||1",
                           "12-35|1|3/6/2001 12:00:00 AM|Bob Roe|||||1234|2", "1234|2|3/6/2001 12:00:00 AM|Bob Roe||||||",
                           "M000123|1|6/1/1999 12:00:00 AM|First Bank||||||3"},
-                         Rows(h, "SELECT DocNumber, DepartmentID, RecordDateTime, ReceivedFrom, ReturnTo, ReturnAdd1, ReturnCity, Notes, FileNumber, ReceiptID FROM Documents ORDER BY DocID"))
-            Assert.Equal({"5-7|LIEN|5|7", "12-34|WD|12|34", "12-35|WD|12|35", "1234|SVQ|12|35", "M000123|WD||"}, Rows(h, DocInstrumentsQuery))
+                         h.Rows("SELECT DocNumber, DepartmentID, RecordDateTime, ReceivedFrom, ReturnTo, ReturnAdd1, ReturnCity, Notes, FileNumber, ReceiptID FROM Documents ORDER BY DocID"))
+            Assert.Equal({"5-7|LIEN|5|7", "12-34|WD|12|34", "12-35|WD|12|35", "1234|SVQ|12|35", "M000123|WD||"}, h.Rows(DocInstrumentsQuery))
             Assert.Equal({"5-7|0000500007|Recording", "12-34|0001200034|Recording", "12-35|0001200035|Recording", "1234|0000001234|SVQ", "M000123|M000123|Recording"},
-                         Rows(h, "SELECT d.DocNumber, k.DocumentID, k.Department FROM ConversionKey k JOIN Documents d ON d.DocID = k.DocID ORDER BY k.DocID"))
-            Assert.Equal({"1|5-7", "2|12-34", "3|12-35", "4|12-35", "5|M000123"}, Rows(h, "SELECT DocID, DocNumber FROM EventLogs ORDER BY DocID"))
+                         h.Rows("SELECT d.DocNumber, k.DocumentID, k.Department FROM ConversionKey k JOIN Documents d ON d.DocID = k.DocID ORDER BY k.DocID"))
+            Assert.Equal({"1|5-7", "2|12-34", "3|12-35", "4|12-35", "5|M000123"}, h.Rows("SELECT DocID, DocNumber FROM EventLogs ORDER BY DocID"))
             ' Fees per receipt; the mortgage of 1999 (before the 5/1/2000 cutoff) counts its MAMTC fee too.
             Assert.Equal({"CO000001|25.0000|12-34", "CO000002|10.0000|12-35", "CO000003|7.0000|M000123"},
-                         Rows(h, "SELECT r.ReceiptNumber, f.Amount, d.DocNumber FROM Fees f JOIN Receipts r ON r.ReceiptID = f.ReceiptID JOIN Documents d ON d.DocID = f.DocID ORDER BY f.FeeID"))
-            Assert.Equal({"12-35|1234"}, Rows(h, "SELECT d.DocNumber, r.DocNumber FROM RelatedDocs x JOIN Documents d ON d.DocID = x.DocID JOIN Documents r ON r.DocID = x.RelatedDocID"))
-            Assert.Equal({"12-36|XX|Exception occurred creating document record"}, Rows(h, "SELECT DocNumber, OriginalValue, Comment FROM ConversionLog WHERE Type = 'Exception'"))
+                         h.Rows("SELECT r.ReceiptNumber, f.Amount, d.DocNumber FROM Fees f JOIN Receipts r ON r.ReceiptID = f.ReceiptID JOIN Documents d ON d.DocID = f.DocID ORDER BY f.FeeID"))
+            Assert.Equal({"12-35|1234"}, h.Rows("SELECT d.DocNumber, r.DocNumber FROM RelatedDocs x JOIN Documents d ON d.DocID = x.DocID JOIN Documents r ON r.DocID = x.RelatedDocID"))
+            Assert.Equal({"12-36|XX|Exception occurred creating document record"}, h.Rows("SELECT DocNumber, OriginalValue, Comment FROM ConversionLog WHERE Type = 'Exception'"))
         End Using
     End Sub
 
@@ -71,9 +66,9 @@ Public Class DocumentJobsTests
         Using h As New JobHarness()
             SeedDocuments(h)
             h.Run("Documents")
-            Assert.Contains("5-7|LIEN|5|7", Rows(h, DocInstrumentsQuery))
+            Assert.Contains("5-7|LIEN|5|7", h.Rows(DocInstrumentsQuery))
             Assert.Contains("Missing state tax liens: finished", h.Run("Missing state tax liens"))
-            Assert.Equal({"5-7|L.STL|5|7", "12-34|WD|12|34", "12-35|WD|12|35", "1234|SVQ|12|35", "M000123|WD||"}, Rows(h, DocInstrumentsQuery))
+            Assert.Equal({"5-7|L.STL|5|7", "12-34|WD|12|34", "12-35|WD|12|35", "1234|SVQ|12|35", "M000123|WD||"}, h.Rows(DocInstrumentsQuery))
         End Using
     End Sub
 
@@ -82,9 +77,9 @@ Public Class DocumentJobsTests
         Using h As New JobHarness()
             SeedDocuments(h)
             Assert.Contains("Mortgage registration numbers: finished", h.Run("Documents", "Mortgage registration numbers"))
-            Assert.Equal({"12-34|", "12-35|1234", "M000123|REG-77"}, Rows(h, "SELECT DocNumber, FileNumber FROM Documents WHERE DepartmentID = 1 AND DocNumber <> '5-7' ORDER BY DocID"))
+            Assert.Equal({"12-34|", "12-35|1234", "M000123|REG-77"}, h.Rows("SELECT DocNumber, FileNumber FROM Documents WHERE DepartmentID = 1 AND DocNumber <> '5-7' ORDER BY DocID"))
             Assert.Equal({"5|M000123|REG-77|Documents|Update"},
-                         Rows(h, "SELECT DocID, DocNumber, NewValue, ConversionSection, Type FROM ConversionLog WHERE Comment = 'Updated record with new mortgage registration number'"))
+                         h.Rows("SELECT DocID, DocNumber, NewValue, ConversionSection, Type FROM ConversionLog WHERE Comment = 'Updated record with new mortgage registration number'"))
         End Using
     End Sub
 
@@ -98,7 +93,7 @@ Public Class DocumentJobsTests
             h.Run("Documents")
             Assert.Contains("Documents from image-only: finished", h.Run("Documents from image-only"))
             ' The covenant link of the Documents job, then the referral to the long-AltInstrID instrument (5-7 has none).
-            Assert.Equal({"12-35|1234", "12-35|12-34"}, Rows(h, "SELECT d.DocNumber, r.DocNumber FROM RelatedDocs x JOIN Documents d ON d.DocID = x.DocID JOIN Documents r ON r.DocID = x.RelatedDocID ORDER BY x.RelatedDocsID"))
+            Assert.Equal({"12-35|1234", "12-35|12-34"}, h.Rows("SELECT d.DocNumber, r.DocNumber FROM RelatedDocs x JOIN Documents d ON d.DocID = x.DocID JOIN Documents r ON r.DocID = x.RelatedDocID ORDER BY x.RelatedDocsID"))
         End Using
     End Sub
 

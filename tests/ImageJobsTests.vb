@@ -83,10 +83,6 @@ Public Class ImageJobsTests
         Return XDocument.Parse(xmp).Descendants(ann + "rectangle").Select(Function(r) r.@x & "," & r.@y & "," & r.@width & "," & r.@height).ToArray()
     End Function
 
-    Private Shared Function Rows(h As JobHarness, query As String) As String()
-        Return h.Dest(query).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
-    End Function
-
     <Fact>
     Public Sub SplitInAdvanceWritesDatedIndexFoldersNumberedAfterExistingPages()
         Using h = NewHarness()
@@ -124,11 +120,11 @@ Public Class ImageJobsTests
                 INSERT INTO tblRedaction VALUES ('0130000503', 'RODDOCS', 2, 10, 30, 2, 12)")
             Dim log As String = h.Run("Images")
             Assert.Contains("Images: finished", log)
-            Assert.Equal({"1|2013-100|1|2", "2|1300-503|2|1"}, Rows(h, "SELECT DocID, DocNumber, DepartmentID, Pages FROM Documents ORDER BY DocID"))
-            Assert.Equal({"2|1300|503|IO"}, Rows(h, "SELECT d.DocID, d.Book, d.Page, n.Code FROM DocInstruments d JOIN Instruments n ON n.InstrumentID = d.InstrumentID"))
-            Assert.Equal({"1|Recording", "2|SVQ"}, Rows(h, "SELECT DocID, Department FROM ConversionKey WHERE DocumentID = '0130000503' ORDER BY DocID"))
+            Assert.Equal({"1|2013-100|1|2", "2|1300-503|2|1"}, h.Rows("SELECT DocID, DocNumber, DepartmentID, Pages FROM Documents ORDER BY DocID"))
+            Assert.Equal({"2|1300|503|IO"}, h.Rows("SELECT d.DocID, d.Book, d.Page, n.Code FROM DocInstruments d JOIN Instruments n ON n.InstrumentID = d.InstrumentID"))
+            Assert.Equal({"1|Recording", "2|SVQ"}, h.Rows("SELECT DocID, Department FROM ConversionKey WHERE DocumentID = '0130000503' ORDER BY DocID"))
             Assert.Equal({"1|1|0130000503-0001.tif|Recording\2013\Mar\07", "1|2|0130000503-0002.tif|Recording\2013\Mar\07", "2|1|0130000503-0001.tif|SVQ\1800\Jan\01"},
-                         Rows(h, "SELECT DocID, PageNumber, FileName, RelativePath FROM Images ORDER BY ImageID"))
+                         h.Rows("SELECT DocID, PageNumber, FileName, RelativePath FROM Images ORDER BY ImageID"))
             Dim dest As String = h.Folder & "/res/Images/"
             Assert.Empty(Rects(dest & "Recording/2013/Mar/07/0130000503-0001.tif"))
             Assert.Equal({"10,2,20,10"}, Rects(dest & "Recording/2013/Mar/07/0130000503-0002.tif"))
@@ -147,10 +143,10 @@ Public Class ImageJobsTests
                 INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'scans\svq.tif', 1, '2014-01-02', 1, NULL)")
             Dim log As String = h.Run("Images")
             Assert.Contains("Images: finished", log)
-            Assert.Equal({"1|2013-100|4", "2|1300-503|1"}, Rows(h, "SELECT DocID, DocNumber, Pages FROM Documents ORDER BY DocID"))
+            Assert.Equal({"1|2013-100|4", "2|1300-503|1"}, h.Rows("SELECT DocID, DocNumber, Pages FROM Documents ORDER BY DocID"))
             Assert.Equal({"1|2|0130000503-0002.tif|Recording\2013\Mar\07", "1|3|0130000503-0003.tif|Recording\2013\Mar\07",
                           "1|4|0130000503-0004.tif|Recording\2013\Mar\07", "2|1|svq.tif|SVQ\1800\Jan\01"},
-                         Rows(h, "SELECT DocID, PageNumber, FileName, RelativePath FROM Images WHERE FileName <> 'old.tif' ORDER BY ImageID"))
+                         h.Rows("SELECT DocID, PageNumber, FileName, RelativePath FROM Images WHERE FileName <> 'old.tif' ORDER BY ImageID"))
             Dim dest As String = h.Folder & "/res/Images/"
             Assert.Equal({5, 10, 15}, {2, 3, 4}.Select(Function(p) Bar(dest & "Recording/2013/Mar/07/0130000503-000" & p & ".tif")))
             Assert.True(File.Exists(dest & "SVQ/1800/Jan/01/svq.tif"))
@@ -191,7 +187,7 @@ Public Class ImageJobsTests
             Assert.Equal(imageTarget = "old", log.Contains("0130000503-0002.tif image file already exists"))
             Assert.True(File.Exists(dest & "Recording/2013/Mar/07/0130000503-0001.tif"))
             Assert.Equal({Not moved, True, Not moved}, {"RODDOCS/2013/3/7/0130000503/0130000503-0001.tif", "RODDOCS/2013/3/7/0130000503/0130000503-0002.tif", "1900/Vol1/a.tif"}.Select(Function(f) File.Exists(src & f)))
-            Assert.Equal({"2|2", "1|1"}, Rows(h, "SELECT COUNT(*), MAX(Pages) FROM Images, Documents").Concat(Rows(h, "SELECT COUNT(*), MAX(PageNumber) FROM HistoricalIndexImages")))
+            Assert.Equal({"2|2", "1|1"}, h.Rows("SELECT COUNT(*), MAX(Pages) FROM Images, Documents").Concat(h.Rows("SELECT COUNT(*), MAX(PageNumber) FROM HistoricalIndexImages")))
         End Using
     End Sub
 
@@ -219,7 +215,7 @@ Public Class ImageJobsTests
             Assert.Equal(5, Bar(folder & "r-0002.tif"))
             Assert.Equal({"0128200716|Redactions|No document found for redaction on 0128200716", "0128200762|Redactions|No document found for redaction on 0128200762",
                           "0128200762|Redactions|No document found for redaction on 0128200762"},
-                         Rows(h, "SELECT DocNumber, ConversionSection, Comment FROM ConversionLog ORDER BY ConversionLogID"))
+                         h.Rows("SELECT DocNumber, ConversionSection, Comment FROM ConversionLog ORDER BY ConversionLogID"))
         End Using
     End Sub
 
@@ -261,9 +257,9 @@ Public Class ImageJobsTests
             MakeTiff(src & "unplat.tif", 3)
             Assert.Contains("NIB documents: finished", h.Run("NIB documents"))
             Assert.Equal({"1|NIB0000001|3|1/1/1800 12:00:00 AM|2|NIB", "2|NIB0000002|3|1/1/1800 12:00:00 AM|1|NIB", "3|NIB0000003|3|1/1/1800 12:00:00 AM|3|NIB"},
-                         Rows(h, "SELECT d.DocID, DocNumber, d.DepartmentID, RecordDateTime, Pages, Code FROM Documents d JOIN DocInstruments i ON i.DocID = d.DocID JOIN Instruments n ON n.InstrumentID = i.InstrumentID ORDER BY d.DocID"))
+                         h.Rows("SELECT d.DocID, DocNumber, d.DepartmentID, RecordDateTime, Pages, Code FROM Documents d JOIN DocInstruments i ON i.DocID = d.DocID JOIN Instruments n ON n.InstrumentID = i.InstrumentID ORDER BY d.DocID"))
             Assert.Equal({"1|1|BLOCK12||||Plan A", "2|1|BLOCK12||||Plan B", "3|||05|T12N|R3W|Survey"},
-                         Rows(h, "SELECT DocID, SubdivisionID, Block, Sec, Twp, Rge, Notes FROM Legals ORDER BY DocID"))
+                         h.Rows("SELECT DocID, SubdivisionID, Block, Sec, Twp, Rge, Notes FROM Legals ORDER BY DocID"))
             Assert.Equal(6, h.Dest("SELECT * FROM Images WHERE RelativePath = 'NIB\1800\1\1'").Rows.Count)
             Dim dest As String = h.Folder & "/res/Images/NIB/1800/1/1/"
             Assert.Equal({5, 10, 5, 5, 10, 15}, {"1-0001", "1-0002", "2-0001", "3-0001", "3-0002", "3-0003"}.Select(Function(f) Bar(dest & "NIB000000" & f & ".tif")))
@@ -280,9 +276,9 @@ Public Class ImageJobsTests
                 MakeTiff(h.Folder & "/source/" & f, 1)
             Next
             Assert.Contains("Historical index: finished", h.Run("Historical index"))
-            Assert.Equal({"1|1900|", "2|Vol1|1", "3|Vol2|1"}, Rows(h, "SELECT IndexListingID, Name, ParentID FROM HistoricalIndexListings ORDER BY IndexListingID"))
+            Assert.Equal({"1|1900|", "2|Vol1|1", "3|Vol2|1"}, h.Rows("SELECT IndexListingID, Name, ParentID FROM HistoricalIndexListings ORDER BY IndexListingID"))
             Assert.Equal({"2|0001.tif|Historical Index\1900\Vol1|1", "2|0002.tif|Historical Index\1900\Vol1|2", "3|0003.tif|Historical Index\1900\Vol2|1"},
-                         Rows(h, "SELECT IndexListingID, FileName, RelativePath, PageNumber FROM HistoricalIndexImages ORDER BY IndexImageID"))
+                         h.Rows("SELECT IndexListingID, FileName, RelativePath, PageNumber FROM HistoricalIndexImages ORDER BY IndexImageID"))
             Dim dest As String = h.Folder & "/res/Images/Historical Index/1900/"
             Assert.True({"Vol1/0001.tif", "Vol1/0002.tif", "Vol2/0003.tif"}.All(Function(f) File.Exists(dest & f)))
         End Using

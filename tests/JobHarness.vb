@@ -63,6 +63,11 @@ Public Class JobHarness
         Return Sql.Query("Dest", query)
     End Function
 
+    ''' <summary>A destination query's rows, each as its values joined by "|".</summary>
+    Public Function Rows(query As String) As String()
+        Return Dest(query).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql.Dispose()
         Try

@@ -18,10 +18,6 @@ Public Class PartyLegalJobsTests
         h.Sql.RunSql("Dest", sql)
     End Sub
 
-    Private Shared Function Lines(table As DataTable) As String()
-        Return table.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToArray()
-    End Function
-
     <Fact>
     Public Sub PartiesJobStoresGrantorsAndGranteesInSourceOrderAndAppendsNotes()
         Using h As New JobHarness()
@@ -41,11 +37,11 @@ Public Class PartyLegalJobsTests
                 INSERT INTO tblParty VALUES ('9999', 'GTOR', 'NOT CONVERTED', 1)")
             Assert.Contains("Parties: finished", h.Run("Parties"))
             Assert.Equal({"1|1|ADAMS ANN|1", "1|1|SMITH JOHN|2", "1|1|BAKER BOB|3", "1|2|JONES MARY|1", "1|2|FIRST BANK|2", "2|2|CITY OF X|1"},
-                         Lines(h.Dest("SELECT DocID, PartyType, Name, SortOrder FROM Parties ORDER BY DocID, PartyType, SortOrder")))
+                         h.Rows("SELECT DocID, PartyType, Name, SortOrder FROM Parties ORDER BY DocID, PartyType, SortOrder"))
             Assert.Equal({"RE-RECORDED", "Old note" & Environment.NewLine & "AMENDED" & Environment.NewLine & "SEE PLAT"},
-                         Lines(h.Dest("SELECT Notes FROM Documents ORDER BY DocID")))
+                         h.Rows("SELECT Notes FROM Documents ORDER BY DocID"))
             Assert.Equal({"Cleaned text|ADAMS  ANN", "Name: not a name, party not stored|***"},
-                         Lines(h.Dest("SELECT Comment, OriginalValue FROM ConversionLog ORDER BY ConversionLogID")))
+                         h.Rows("SELECT Comment, OriginalValue FROM ConversionLog ORDER BY ConversionLogID"))
         End Using
     End Sub
 
@@ -70,11 +66,11 @@ Public Class PartyLegalJobsTests
             Assert.Contains("Legals: finished", h.Run("Legals"))
             Assert.Equal({"1|||||existing||1", "1|05|12N|34W|3|NE4SW4, SE4SW4|by survey" & Environment.NewLine & "PARCEL: P-77|2",
                           "1|15|12N|34W||MW||3", "1|16|12N|34W||QNE||4", "1|17|12N|34W||NE4||5"},
-                         Lines(h.Dest("SELECT DocID, Sec, Twp, Rge, Custom1, Legal, Notes, LegalSort FROM Legals WHERE DocID = 1 ORDER BY LegalSort")))
+                         h.Rows("SELECT DocID, Sec, Twp, Rge, Custom1, Legal, Notes, LegalSort FROM Legals WHERE DocID = 1 ORDER BY LegalSort"))
             Dim key As Long = New PatternProvider(ResolutionModes.Default).GetPattern("NE4SW4, SE4SW4").ToInt64()
             Assert.Equal(key, h.Dest("SELECT LegalCompare FROM Legals WHERE LegalSort = 2").Rows(0)(0))
             Assert.Equal({"2|1|2|3|1", "2|1|2|4|2", "2|1|2|5|3", "2|1|4|7|4", "2|1|6|2-A|5"},
-                         Lines(h.Dest("SELECT DocID, SubdivisionID, Block, Lot, LegalSort FROM Legals WHERE DocID = 2 ORDER BY LegalSort")))
+                         h.Rows("SELECT DocID, SubdivisionID, Block, Lot, LegalSort FROM Legals WHERE DocID = 2 ORDER BY LegalSort"))
         End Using
     End Sub
 
@@ -87,7 +83,7 @@ Public Class PartyLegalJobsTests
                 INSERT INTO tblReferral VALUES ('1001', '777')
                 INSERT INTO tblReferral VALUES ('888', '1001')")
             Assert.Contains("Related documents: finished", h.Run("Related documents"))
-            Assert.Equal({"2|1|", "1||777"}, Lines(h.Dest("SELECT DocID, RelatedDocID, RelatedDocNumber FROM RelatedDocs ORDER BY RelatedDocsID")))
+            Assert.Equal({"2|1|", "1||777"}, h.Rows("SELECT DocID, RelatedDocID, RelatedDocNumber FROM RelatedDocs ORDER BY RelatedDocsID"))
         End Using
     End Sub
 
@@ -101,9 +97,9 @@ Public Class PartyLegalJobsTests
                 INSERT INTO CorrectingRejects (DocumentID, CorrectedDocID) VALUES ('1002', 1)
                 INSERT INTO CorrectingRejects (DocumentID, CorrectedDocID) VALUES ('1003', 1)")
             Assert.Contains("Fix reject images: finished", h.Run("Fix reject images"))
-            Assert.Equal({"1|a.tif", "3|b.tif"}, Lines(h.Dest("SELECT DocID, FileName FROM Images ORDER BY FileName")))
-            Assert.Equal({"1", "3"}, Lines(h.Dest("SELECT DocID FROM Documents ORDER BY DocID")))
-            Assert.Equal({"1", "3"}, Lines(h.Dest("SELECT DocID FROM DocInstruments ORDER BY DocID")))
+            Assert.Equal({"1|a.tif", "3|b.tif"}, h.Rows("SELECT DocID, FileName FROM Images ORDER BY FileName"))
+            Assert.Equal({"1", "3"}, h.Rows("SELECT DocID FROM Documents ORDER BY DocID"))
+            Assert.Equal({"1", "3"}, h.Rows("SELECT DocID FROM DocInstruments ORDER BY DocID"))
         End Using
     End Sub
 
@@ -116,7 +112,7 @@ Public Class PartyLegalJobsTests
                 INSERT INTO Images (DocID, PageNumber, FileName) VALUES (2, 1, 'SVQ9_9-0001.tif')")
             Assert.Contains("Fix image-only documents: finished", h.Run("Fix image-only documents"))
             Assert.Equal({"1|SVQ123-45|SVQ123|45", "2|1002|B7|"},
-                         Lines(h.Dest("SELECT d.DocID, DocNumber, Book, Page FROM Documents d JOIN DocInstruments i ON i.DocID = d.DocID ORDER BY d.DocID")))
+                         h.Rows("SELECT d.DocID, DocNumber, Book, Page FROM Documents d JOIN DocInstruments i ON i.DocID = d.DocID ORDER BY d.DocID"))
         End Using
     End Sub
 

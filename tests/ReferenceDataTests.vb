@@ -10,10 +10,10 @@ Public Class ReferenceDataTests
                 INSERT INTO tblCode VALUES ('PAY', 'CA', 'Cash')")
             Dim log As String = h.Run("Instruments")
             Assert.Contains("Instruments: finished", log)
-            Assert.Equal({"MTG|Mortgage", "QC|QC", "WD|Warranty Deed"}, DocumentJobsTests.Rows(h, "SELECT Code, Name FROM Instruments ORDER BY Code"))
+            Assert.Equal({"MTG|Mortgage", "QC|QC", "WD|Warranty Deed"}, h.Rows("SELECT Code, Name FROM Instruments ORDER BY Code"))
             ' The cleaned name and the empty description (named by its code) are logged.
             Assert.Equal({"|Warranty  Deed|Warranty Deed|Cleaned text", "QC||QC|Name: empty description, the code is used as the name"},
-                         DocumentJobsTests.Rows(h, "SELECT DocNumber, OriginalValue, NewValue, Comment FROM ConversionLog WHERE ConversionSection = 'Instruments' ORDER BY ConversionLogID"))
+                         h.Rows("SELECT DocNumber, OriginalValue, NewValue, Comment FROM ConversionLog WHERE ConversionSection = 'Instruments' ORDER BY ConversionLogID"))
         End Using
     End Sub
 
@@ -27,7 +27,7 @@ Public Class ReferenceDataTests
                 INSERT INTO tblNIBPlatIndex VALUES (1, 'OAK', 'Oak Hills Plat')
                 INSERT INTO tblNIBPlatIndex VALUES (2, 'PINE', 'Pine Acres')")
             Assert.Contains("Subdivisions: finished", h.Run("Subdivisions"))
-            Assert.Equal({"ELM|Elm Park", "OAK|Oak Hills", "PINE|Pine Acres"}, DocumentJobsTests.Rows(h, "SELECT Code, Name FROM Subdivisions ORDER BY Code"))
+            Assert.Equal({"ELM|Elm Park", "OAK|Oak Hills", "PINE|Pine Acres"}, h.Rows("SELECT Code, Name FROM Subdivisions ORDER BY Code"))
         End Using
     End Sub
 
@@ -42,8 +42,8 @@ Public Class ReferenceDataTests
                 INSERT INTO tblCshPayees VALUES ('Bob Roe', NULL, NULL, 'Eugene ', NULL, NULL, NULL, NULL, NULL, '0', 'BR')")
             Assert.Contains("Customers: finished", h.Run("Customers"))
             Assert.Equal({"Abc Title|1 Main St|Suite 2|Salem|OR|97301|555-1234|555-9999|a@b.c||True|False|ABC", "Bob Roe|||Eugene|||||||False|False|BR"},
-                         DocumentJobsTests.Rows(h, "SELECT Name, Address1, Address2, City, State, Zip, Phone, Fax, Email, Contact, Credit, Debit, ExternalID FROM Customers ORDER BY CustomerID"))
-            Dim logs As String() = DocumentJobsTests.Rows(h, "SELECT OriginalValue, NewValue, Comment, Type FROM ConversionLog WHERE ConversionSection = 'Customers' ORDER BY ConversionLogID")
+                         h.Rows("SELECT Name, Address1, Address2, City, State, Zip, Phone, Fax, Email, Contact, Credit, Debit, ExternalID FROM Customers ORDER BY CustomerID"))
+            Dim logs As String() = h.Rows("SELECT OriginalValue, NewValue, Comment, Type FROM ConversionLog WHERE ConversionSection = 'Customers' ORDER BY ConversionLogID")
             Assert.Contains("Abc  Title|Abc Title|Cleaned text|Validation", logs)
             Assert.Contains("Eugene |Eugene|Cleaned text|Validation", logs)
             Assert.Contains("||Exception occurred processing customer record for   |Exception", logs)
