@@ -35,19 +35,19 @@ Namespace Validators
 
         ''' <summary>Looks the instrument up by name in the destination's Instruments; an unknown name is logged.</summary>
         Public Sub setInstrumentName(con As SqlConnection, value As String, Optional allowEmpty As Boolean = True, Optional logs As List(Of ConversionLog) = Nothing, Optional logTemplate As ConversionLog = Nothing)
-            SetInstrument(con, "SELECT InstrumentID FROM Instruments WHERE Name = @value", "Instrument", CleanString("Instrument", value, 100, allowEmpty, logs, logTemplate), logs, logTemplate)
+            Dim name As String = CleanString("Instrument", value, 100, allowEmpty, logs, logTemplate)
+            SetInstrument(If(name.Length = 0, 0, GlobalMethods.GetInstID(con, name)), "Instrument", name, logs, logTemplate)
         End Sub
 
         ''' <summary>Looks the instrument up by code in the destination's Instruments; an unknown code is logged.</summary>
         Public Sub setInstrumentCode(con As SqlConnection, value As String, allowEmpty As Boolean, logs As List(Of ConversionLog), logTemplate As ConversionLog)
-            SetInstrument(con, "SELECT InstrumentID FROM Instruments WHERE Code = @value", "InstrumentCode", CleanString("InstrumentCode", value, 20, allowEmpty, logs, logTemplate), logs, logTemplate)
+            Dim code As String = CleanString("InstrumentCode", value, 20, allowEmpty, logs, logTemplate)
+            SetInstrument(If(code.Length = 0, 0, GlobalMethods.GetInstIDByCode(con, code)), "InstrumentCode", code, logs, logTemplate)
         End Sub
 
-        Private Sub SetInstrument(con As SqlConnection, sql As String, field As String, value As String, logs As List(Of ConversionLog), logTemplate As ConversionLog)
-            docInstrument.InstrumentId = 0
-            If value.Length = 0 Then Return
-            docInstrument.InstrumentId = LookupID(con, sql, value)
-            If docInstrument.InstrumentId = 0 Then AddLog(logs, logTemplate, field, value, String.Empty, "unknown instrument")
+        Private Sub SetInstrument(instrumentID As Integer, field As String, value As String, logs As List(Of ConversionLog), logTemplate As ConversionLog)
+            docInstrument.InstrumentId = instrumentID
+            If instrumentID = 0 AndAlso value.Length > 0 Then AddLog(logs, logTemplate, field, value, String.Empty, "unknown instrument")
         End Sub
 
         Public Sub setRecordingDateTime(value As String, format As String, defaultValue As String, Optional allowEmpty As Boolean = True, Optional logs As List(Of ConversionLog) = Nothing, Optional logTemplate As ConversionLog = Nothing)
