@@ -147,9 +147,9 @@ Public Module GlobalMethods
         Return CInt(If(QueryValue(con, "SELECT MIN(InstrumentID) FROM Instruments WHERE Code = @code", "@code", code), 0))
     End Function
 
-    ''' <summary>The instrument of the document's primary DocInstruments row; 0 when none.</summary>
+    ''' <summary>The instrument of the document's primary DocInstruments row, else its lowest; 0 when none.</summary>
     Public Function GetInstIDFromDoc(con As SqlConnection, docID As Integer) As Integer
-        Return CInt(If(QueryValue(con, "SELECT MIN(InstrumentID) FROM DocInstruments WHERE DocID = @doc AND IsPrimary = 1", "@doc", docID), 0))
+        Return CInt(If(QueryValue(con, "SELECT COALESCE(MIN(CASE WHEN IsPrimary = 1 THEN InstrumentID END), MIN(InstrumentID)) FROM DocInstruments WHERE DocID = @doc", "@doc", docID), 0))
     End Function
 
     Public Function IsRestrictedInstrument(con As SqlConnection, instID As Integer) As Boolean

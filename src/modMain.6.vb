@@ -455,6 +455,8 @@ Partial Module modMain
                 ' and related documents use the overload without it.
                 newDocId = GlobalMethods.GetKeyId(conDest, instrNum, "Recording")
                 newLegal.setDocID(newDocId)
+                conversionLog.DocID = newDocId
+                conversionLog.DocNumber = instrNum
                 lot = ""
 
                 ' Without a lot range, the stored lot is the raw LotFrom value with its dashes kept.
@@ -546,6 +548,10 @@ Partial Module modMain
                     legals.StoreLegal(legalRecord)
                 End If
             Next
+            If logs.Any Then
+                ConversionLogProvider.StoreConversionLogs(logs)
+                logs.Clear()
+            End If
         Catch ex As Exception
             ConversionLogWriter.LogException(newDocId, instrNum, GlobalMethods.ConversionSections.Legals, "Exception occurred while writing legal record", ex, GlobalMethods.EventType.Exception)
         End Try

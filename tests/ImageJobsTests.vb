@@ -136,20 +136,27 @@ Public Class ImageJobsTests
     Public Sub ImagesOutsideSplitLayoutStoreEveryPageOfMultiAndSinglePageFiles()
         Using h = NewHarness()
             ConvertedDoc(h, "2013-100", "0130000503", pages:=1)
+            ' A covenant copy as the Documents job stores it: SVQ department, its only instrument row not primary.
+            h.Sql.RunSql("Dest", "INSERT INTO Instruments (Code, Name, DepartmentID, IsRestricted) VALUES ('SVQ', 'Covenant', 2, 1)
+                INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime) VALUES ('130000503', 2, '2014-01-02')
+                INSERT INTO DocInstruments (DocID, InstrumentID, Book, IsPrimary) VALUES (2, 3, '', 0)")
             Dim src As String = h.Folder & "/source/"
             MakeTiff(src & "RODDOCS/2013/3/7/0130000503.tif", 3)
             MakeTiff(src & "RODSVQ/2014/1/2/svq.tif", 1)
+            MakeTiff(src & "RODSVQ/2014/1/3/cov.tif", 2)
             h.Sql.RunSql("Src", "INSERT INTO tblDocuments VALUES ('0130000503', 'RODDOCS', '0130000503.tif', 3, '2013-03-07', 1, NULL)
-                INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'scans\svq.tif', 1, '2014-01-02', 1, NULL)")
+                INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'scans\svq.tif', 1, '2014-01-02', 1, NULL)
+                INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'cov.tif', 2, '2014-01-03', 2, NULL)")
             Dim log As String = h.Run("Images")
             Assert.Contains("Images: finished", log)
-            Assert.Equal({"1|2013-100|4", "2|1300-503|1"}, h.Rows("SELECT DocID, DocNumber, Pages FROM Documents ORDER BY DocID"))
-            Assert.Equal({"1|2|0130000503-0002.tif|Recording\2013\Mar\07", "1|3|0130000503-0003.tif|Recording\2013\Mar\07",
-                          "1|4|0130000503-0004.tif|Recording\2013\Mar\07", "2|1|svq.tif|SVQ\1800\Jan\01"},
-                         h.Rows("SELECT DocID, PageNumber, FileName, RelativePath FROM Images WHERE FileName <> 'old.tif' ORDER BY ImageID"))
+            Assert.Equal({"1|2013-100|4", "2|130000503|3"}, h.Rows("SELECT DocID, DocNumber, Pages FROM Documents ORDER BY DocID"))
+            Assert.Equal({"1|2|0130000503-0002.tif|Recording\2013\Mar\07|False", "1|3|0130000503-0003.tif|Recording\2013\Mar\07|False",
+                          "1|4|0130000503-0004.tif|Recording\2013\Mar\07|False", "2|1|svq.tif|SVQ\2014\Jan\02|False",
+                          "2|2|0130000503-0002.tif|SVQ\2014\Jan\02|True", "2|3|0130000503-0003.tif|SVQ\2014\Jan\02|True"},
+                         h.Rows("SELECT DocID, PageNumber, FileName, RelativePath, IsRestricted FROM Images WHERE FileName <> 'old.tif' ORDER BY DocID, PageNumber"))
             Dim dest As String = h.Folder & "/res/Images/"
             Assert.Equal({5, 10, 15}, {2, 3, 4}.Select(Function(p) Bar(dest & "Recording/2013/Mar/07/0130000503-000" & p & ".tif")))
-            Assert.True(File.Exists(dest & "SVQ/1800/Jan/01/svq.tif"))
+            Assert.True(File.Exists(dest & "SVQ/2014/Jan/02/svq.tif"))
         End Using
     End Sub
 

@@ -56,12 +56,12 @@ Public Class PartyLegalJobsTests
                     Consider MONEY, Sequence INT, TimeStamp DATETIME)
                 CREATE TABLE tblPropPlat (InstrID NVARCHAR(20), PlatCode NVARCHAR(10), Block NVARCHAR(10), LotUnit1 NVARCHAR(10), LotUnit2 NVARCHAR(10),
                     Parcel NVARCHAR(20), Note NVARCHAR(100), Consider MONEY, Sequence INT, TimeStamp DATETIME)
-                INSERT INTO tblPropUnplat VALUES ('1001', 'Q', '5', '12N', '34W', 'SW', 1, 0, 1, 0, '3', 'P-77', 'by survey', 0, 1, NULL)
+                INSERT INTO tblPropUnplat VALUES ('1001', 'Q', '5', '12N', ' 34W', 'SW', 1, 0, 1, 0, '3', 'P-77', 'by survey', 0, 1, NULL)
                 INSERT INTO tblPropUnplat VALUES ('1001', 'Q', '15', '12N', '34W', 'MW', 1, 1, 1, 1, NULL, NULL, NULL, 0, 2, NULL)
                 INSERT INTO tblPropUnplat VALUES ('1001', 'Q', '16', '12N', '34W', 'QNE', 0, 0, 0, 1, NULL, NULL, NULL, 0, 3, NULL)
                 INSERT INTO tblPropUnplat VALUES ('1001', 'Q', '17', '12N', '34W', 'NE', 0, 0, 0, 0, NULL, NULL, NULL, 0, 4, NULL)
                 INSERT INTO tblPropPlat VALUES ('1002', 'OAK', '2', '3', '5', NULL, NULL, 0, 1, NULL)
-                INSERT INTO tblPropPlat VALUES ('1002', 'OAK', '4', '7', NULL, NULL, NULL, 0, 2, NULL)
+                INSERT INTO tblPropPlat VALUES ('1002', 'OAK', ' 4', '7', NULL, NULL, NULL, 0, 2, NULL)
                 INSERT INTO tblPropPlat VALUES ('1002', 'OAK', '6', '2-A', '2-B', NULL, NULL, 0, 3, NULL)")
             Assert.Contains("Legals: finished", h.Run("Legals"))
             Assert.Equal({"1|||||existing||1", "1|05|12N|34W|3|NE4SW4, SE4SW4|by survey" & Environment.NewLine & "PARCEL: P-77|2",
@@ -71,6 +71,8 @@ Public Class PartyLegalJobsTests
             Assert.Equal(key, h.Dest("SELECT LegalCompare FROM Legals WHERE LegalSort = 2").Rows(0)(0))
             Assert.Equal({"2|1|2|3|1", "2|1|2|4|2", "2|1|2|5|3", "2|1|4|7|4", "2|1|6|2-A|5"},
                          h.Rows("SELECT DocID, SubdivisionID, Block, Lot, LegalSort FROM Legals WHERE DocID = 2 ORDER BY LegalSort"))
+            Assert.Equal({"1|1001|Legals|Cleaned text| 34W|34W", "2|1002|Legals|Cleaned text| 4|4"},
+                         h.Rows("SELECT DocID, DocNumber, ConversionSection, Comment, OriginalValue, NewValue FROM ConversionLog ORDER BY ConversionLogID"))
         End Using
     End Sub
 
@@ -81,6 +83,7 @@ Public Class PartyLegalJobsTests
             h.Sql.RunSql("Src", "CREATE TABLE tblReferral (InstrFromID NVARCHAR(20), InstrToID NVARCHAR(20))
                 INSERT INTO tblReferral VALUES ('1002', '1001')
                 INSERT INTO tblReferral VALUES ('1001', '777')
+                INSERT INTO tblReferral VALUES ('1002', NULL)
                 INSERT INTO tblReferral VALUES ('888', '1001')")
             Assert.Contains("Related documents: finished", h.Run("Related documents"))
             Assert.Equal({"2|1|", "1||777"}, h.Rows("SELECT DocID, RelatedDocID, RelatedDocNumber FROM RelatedDocs ORDER BY RelatedDocsID"))

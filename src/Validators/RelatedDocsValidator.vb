@@ -16,9 +16,13 @@ Namespace Validators
             related.RelatedDocNumber = Fit(value, 50)
         End Sub
 
-        ''' <summary>The link, or Nothing when it starts at no converted document (DocID 0).</summary>
+        ''' <summary>
+        ''' The link, or Nothing when it starts at no converted document (DocID 0) or has neither a
+        ''' target ID nor a number.
+        ''' </summary>
         Public Function Validate() As RelatedDocument
             If related.DocID = 0 Then Return Nothing
+            If related.RelatedDocID = 0 AndAlso String.IsNullOrEmpty(related.RelatedDocNumber) Then Return Nothing
             Return related
         End Function
     End Class
