@@ -17,12 +17,11 @@ Namespace Validators
         End Sub
 
         ''' <summary>
-        ''' The link, or Nothing when it starts at no converted document (DocID 0) or has neither a
-        ''' target ID nor a number.
+        ''' The link, or Nothing when it starts at no converted document (DocID 0) or names no
+        ''' document to link to (the caller finds the target's ID from the number).
         ''' </summary>
         Public Function Validate() As RelatedDocument
-            If related.DocID = 0 Then Return Nothing
-            If related.RelatedDocID = 0 AndAlso String.IsNullOrEmpty(related.RelatedDocNumber) Then Return Nothing
+            If related.DocID = 0 OrElse String.IsNullOrEmpty(related.RelatedDocNumber) Then Return Nothing
             Return related
         End Function
     End Class
