@@ -503,9 +503,8 @@ Partial Module modMain
             End If
 
         Catch E As Exception
-            ' The document number is logged as an integer only when it is numeric; otherwise 0 is
-            ' written.
-            WriteConversionLog(If(IsNumeric(log.DocNumber), CInt(log.DocNumber), 0), 0, String.Empty, String.Empty, E.Message, If(E.InnerException IsNot Nothing, E.InnerException.ToString, String.Empty), "Exception occurred creating birth record", ConversionSections.Birth.ToString, EventType.Exception.ToString)
+            ' Logged with the document ID reached so far (0 before the insert) and the document number.
+            WriteConversionLog(docID, log.DocNumber, String.Empty, String.Empty, E.Message, If(E.InnerException IsNot Nothing, E.InnerException.ToString, String.Empty), "Exception occurred creating birth record", ConversionSections.Birth.ToString, EventType.Exception.ToString)
         End Try
 
         ' Also runs after an exception, so entries collected before the failure are still saved
@@ -661,9 +660,17 @@ Partial Module modMain
         Catch E As Exception
             ' On an exception the rest of the row is skipped and the caller moves on to the next
             ' row.
-            WriteConversionLog(If(IsNumeric(log.DocNumber), CInt(log.DocNumber), 0), 0, String.Empty, String.Empty, E.Message, If(E.InnerException IsNot Nothing, E.InnerException.ToString, String.Empty), "Exception occurred creating death record", ConversionSections.Death.ToString, EventType.Exception.ToString)
+            WriteConversionLog(docID, log.DocNumber, String.Empty, String.Empty, E.Message, If(E.InnerException IsNot Nothing, E.InnerException.ToString, String.Empty), "Exception occurred creating death record", ConversionSections.Death.ToString, EventType.Exception.ToString)
         End Try
 
+        ' Entries added by the person setters (or before a failure) are saved with this row's docID.
+        If logs.Any() Then
+            For Each tempItem As ConversionStorage.Domain.ConversionLog In logs
+                tempItem.DocID = docID
+            Next
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
+            logs.Clear()
+        End If
     End Sub
 
 #End Region

@@ -91,7 +91,7 @@ Partial Module modMain
                     ' The loop below expects the split pages in the source folder, named
                     ' <base>-NNNN.tif and numbered from iPages upward. These page files are always
                     ' moved, whatever action the user chose.
-                    tu.SplitMultiPageTiff(sSourceFolder & imgName, srcFolder, iPages, sSourceFolder)
+                    tu.SplitMultiPageTiff(sSourceFolder & imgName, srcFolder.Substring(srcFolder.IndexOf("\") + 1), iPages, sSourceFolder)
                     For i As Integer = iPages To iPages + (iFrames - 1)
                         ' The image base name is the part of srcFolder after its first backslash,
                         ' e.g. "Scans\B0012" gives "B0012". Page 7 is then named "B0012-0007.tif".
@@ -107,7 +107,7 @@ Partial Module modMain
                         imgModelin = imgval.Validate()
                         ' A page whose split file is missing is skipped, and numbering continues.
                         If (File.Exists(sSourceFolder & iName)) Then
-                            SetAndMoveImages(imgModelin, (sSourceFolder & iName), destFolder & destPath, con, GlobalMethods.CopyOrMoveImage.Move)
+                            SetAndMoveImages(imgModelin, sSourceFolder, destFolder & destPath, con, GlobalMethods.CopyOrMoveImage.Move)
                         End If
 
                     Next i

@@ -23,7 +23,7 @@ Partial Module modMain
 
             Dim doc As New DocumentsValidator
 
-            Dim licenseNumber As String = CType(getDataFieldAsInteger(dr, ""), String) ' Varchar not numeric
+            Dim licenseNumber As String = GetDataField(dr, "") ' Varchar not numeric
             licenseNumber = cleanText(licenseNumber, logs, logTemplate)
             lic.setLicenseNumber(licenseNumber)
 
@@ -81,6 +81,9 @@ Partial Module modMain
 
             ' Finally insert the Marriage License record
             lic = ProcessMainMarriageValidator(dr, docID, conDest, logTemplate, logs)
+            ' That validator is a new one: the license number and recorded date read above are set on it again.
+            lic.setLicenseNumber(licenseNumber)
+            lic.setRecordedDate(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, Nothing, Nothing)
 
             Dim newLic As New ConversionStorage.Domain.MarriageLicense
             newLic = lic.Validate
@@ -105,15 +108,19 @@ Partial Module modMain
             logTemplate.Exception = ex.Message
             logTemplate.InnerException = String.Empty
             logTemplate.Comment = "Exception occurred writing marriage license record"
-            logTemplate.ConversionSection = GlobalMethods.ConversionSections.Parties.ToString
+            logTemplate.ConversionSection = GlobalMethods.ConversionSections.Marriage.ToString
             logTemplate.Type = GlobalMethods.EventType.Exception.ToString
             Dim logItem = logTemplate
             logs.Add(logItem)
         End Try
 
         ' Final flush. It catches the exception entry above and any entries the party, groom and
-        ' witness steps added, since those steps only add to the list and never store it.
+        ' witness steps added, since those steps only add to the list and never store it. They are
+        ' stamped with the document ID (0 if the failure came before the document insert).
         If logs.Any Then
+            For Each logItem In logs
+                logItem.DocID = docID
+            Next
             ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
             logs.Clear()
         End If

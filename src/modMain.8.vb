@@ -17,13 +17,14 @@ Partial Module modMain
     ''' by that party's parents. Errors are logged instead of thrown, and the shared log list is
     ''' always flushed and emptied before returning.
     ''' </summary>
-    Public Sub ProcessMarriagePartiesFromDBTable(ByVal dr As OdbcDataReader, ByVal conDest As Data.SqlClient.SqlConnection,
+    Public Sub ProcessMarriagePartiesFromDBTable(ByVal dr As OdbcDataReader, ByVal conSrc As OdbcConnection, ByVal conDest As Data.SqlClient.SqlConnection,
                                                  ByVal iDocID As Integer, ByVal docNumToLog As String,
                                                  ByVal logs As List(Of ConversionStorage.Domain.ConversionLog), ByVal licenseId As Integer?)
 
         Try
             '***** MARRIAGE PARTIES *****
             Dim oCmd As OdbcCommand = New OdbcCommand
+            oCmd.Connection = conSrc
 
             Dim dt As New DataTable
             Dim da As New OdbcDataAdapter
@@ -62,10 +63,11 @@ Partial Module modMain
                 Dim brideID As Integer = ProcessMarriageParties(dr2, conDest, prtCounter, prtCount, logs, licenseId,
                                                                MarriagePartiesValidator.Type.Bride)
                 ' Parents are stored against the ID returned for the bride. If storing the bride
-                ' failed, that ID is 0 and the parents are still processed with party ID 0.
-                ProcessMarriagePartiesParents(dr2, conDest, prtCounter, prtCount, logs, brideID)
+                ' failed, that ID is 0 and the parents are not stored.
+                If brideID > 0 Then ProcessMarriagePartiesParents(dr2, conDest, prtCounter, prtCount, logs, brideID)
 
             End While
+            dr2.Close()
 
             '***** BUILD DB COMMAND STATEMENT *****
             strSQL = "SELECT * FROM " &
@@ -74,6 +76,8 @@ Partial Module modMain
             ' query is still bound to this query's placeholder.
             oCmd.CommandText = strSQL
             da.SelectCommand = oCmd
+            ' The bride rows are cleared first so the count is the groom rows alone.
+            dt.Clear()
             da.Fill(dt)
 
             prtCount = dt.Rows.Count
@@ -86,7 +90,7 @@ Partial Module modMain
 
                 Dim groomID As Integer = ProcessMarriageParties(dr3, conDest, prtCounter, prtCount, logs, licenseId,
                                                                MarriagePartiesValidator.Type.Groom)
-                ProcessMarriagePartiesParents(dr3, conDest, prtCounter, prtCount, logs, groomID)
+                If groomID > 0 Then ProcessMarriagePartiesParents(dr3, conDest, prtCounter, prtCount, logs, groomID)
 
             End While
 
@@ -184,21 +188,19 @@ Partial Module modMain
             validator.setTelephoneNumber(GetDataField(dr, ""), True, logs, prepLog)
             validator.setEmailAddress(GetDataField(dr, ""), True, logs, prepLog)
             validator.setPreviousPartner(GetDataField(dr, ""), True, logs, prepLog)
-            ' CInt throws on empty or non-numeric text. That sends control to the Catch, so the
-            ' party is not stored and 0 is returned.
-            validator.setProofTypeID(CInt(GetDataField(dr, "")))
-            validator.setRaceID(CInt(GetDataField(dr, "")))
-            validator.setEndReasonID(CInt(GetDataField(dr, "")))
-            validator.setMarriageCount(CInt(GetDataField(dr, "")))
-            validator.setCollege(CInt(GetDataField(dr, "")))
-            validator.setEducation(CInt(GetDataField(dr, "")))
+            ' Empty or non-numeric text gives 0.
+            validator.setProofTypeID(getDataFieldAsInteger(dr, ""))
+            validator.setRaceID(getDataFieldAsInteger(dr, ""))
+            validator.setEndReasonID(getDataFieldAsInteger(dr, ""))
+            validator.setMarriageCount(getDataFieldAsInteger(dr, ""))
+            validator.setCollege(getDataFieldAsInteger(dr, ""))
+            validator.setEducation(getDataFieldAsInteger(dr, ""))
             validator.setGender(GetDataField(dr, ""), True, logs, prepLog)
             validator.setProofAge(GetDataField(dr, ""), True, logs, prepLog)
             validator.setClassification(GetDataField(dr, ""), True, logs, prepLog)
-            ' CDate throws the same way for text that is not a date, which also skips storing this
-            ' party.
-            validator.setDOB(CDate(GetDataField(dr, "")))
-            validator.setDateEnded(CDate(GetDataField(dr, "")))
+            ' The setters read the date text; an empty or unreadable date is left empty.
+            validator.setDOB(GetDataField(dr, ""))
+            validator.setDateEnded(GetDataField(dr, ""))
 
             ch_hasFelonyConviction = cleanText(GetDataField(dr, ""), logs, prepLog)
             ' Only the exact strings "Y", "Yes", "T" and "True" mean true. Anything else,
@@ -260,7 +262,7 @@ Partial Module modMain
             ' Keep other inserts from coming between these two calls.
             ConversionStorage.DataController.MarriageParty.StoreMarriageParties(New List(Of ConversionStorage.Domain.MarriageParty) From {party})
 
-            Dim partyID As Integer = GetNewRecordID(conDest, "MarrageParties")
+            Dim partyID As Integer = GetNewRecordID(conDest, "MarriageParties")
 
             Return partyID
 

@@ -107,11 +107,14 @@ Public Class VitalRecordsJobsTests
                 End Using
             End Using
             Assert.Empty(logs)
-            Dim doc = h.Dest("SELECT d.DocID, dep.Name AS Dept, i.Name AS Inst FROM Documents d JOIN Departments dep ON dep.DepartmentID = d.DepartmentID
+            Dim doc = h.Dest("SELECT d.DocID, d.DocNumber, d.RecordDateTime, dep.Name AS Dept, i.Name AS Inst FROM Documents d JOIN Departments dep ON dep.DepartmentID = d.DepartmentID
                 LEFT JOIN DocInstruments di ON di.DocID = d.DocID LEFT JOIN Instruments i ON i.InstrumentID = di.InstrumentID").Rows.Cast(Of DataRow).Single()
             Assert.Equal("Marriage", doc("Dept").ToString())
             Assert.Equal("Marriage License", doc("Inst").ToString())
-            Dim lic = h.Dest("SELECT LicenseID, DocID, RecordedDocID FROM MarriageLicenses").Rows.Cast(Of DataRow).Single()
+            Dim lic = h.Dest("SELECT LicenseID, DocID, RecordedDocID, LicenseNumber, RecordedDate FROM MarriageLicenses").Rows.Cast(Of DataRow).Single()
+            ' The license number is text (none mapped: empty, not "0"); the license keeps it and the document's date.
+            Assert.Equal("", doc("DocNumber").ToString())
+            Assert.Equal({doc("DocNumber").ToString(), doc("RecordDateTime")}, {lic("LicenseNumber").ToString(), lic("RecordedDate")})
             Assert.Equal(CInt(licID), CInt(lic("LicenseID")))
             Assert.Equal(CInt(doc("DocID")), CInt(lic("DocID")))
             Assert.Equal(CInt(doc("DocID")), CInt(lic("RecordedDocID")))
