@@ -305,9 +305,9 @@ Partial Module modMain
             Dim oldCode2 As String = ""
             Dim newCode2 As String = ""
             oldCode2 = rdrText("OldCode")
-            newCode2 = rdrText("NewCode")
+            newCode2 = rdrText("NewCode") & ""
             ' Dictionary.Add throws on a repeated OldCode, so the mapping file must list each old
-            ' code once. A NULL NewCode fails the String conversion.
+            ' code once. A NULL NewCode maps the old code to an empty one.
             newCodes.Add(oldCode2, newCode2)
         End While
         rdrText.Close()
@@ -481,6 +481,7 @@ Partial Module modMain
                 sDocID = bkBook & "-" & bkPage
             End If
 
+            objLog.DocNumber = sDocID
             docVal.setDocNumber(sDocID)
             docVal.setBook(bkBook, logs, objLog)
             docVal.setPage(bkPage, logs, objLog)
@@ -506,23 +507,23 @@ Partial Module modMain
             If (Not String.IsNullOrEmpty(rAddress)) Then
                 If (rAddress.Contains(vbCrLf)) Then
                     oName = rAddress.Substring(0, rAddress.IndexOf(vbCrLf))
-                    rAddress = Trim(rAddress.Substring(rAddress.IndexOf(vbCrLf) + 1, rAddress.Length - (rAddress.IndexOf(vbCrLf) + 1)))
+                    rAddress = Trim(rAddress.Substring(rAddress.IndexOf(vbCrLf) + 2, rAddress.Length - (rAddress.IndexOf(vbCrLf) + 2)))
                 End If
                 If (rAddress.Contains(vbCrLf)) Then
                     oAdd1 = Trim(rAddress.Substring(0, rAddress.IndexOf(vbCrLf)))
-                    rAddress = Trim(rAddress.Substring(rAddress.IndexOf(vbCrLf) + 1, rAddress.Length - (rAddress.IndexOf(vbCrLf) + 1)))
+                    rAddress = Trim(rAddress.Substring(rAddress.IndexOf(vbCrLf) + 2, rAddress.Length - (rAddress.IndexOf(vbCrLf) + 2)))
                     If oAdd1.Contains(vbCrLf) Then
                         oAdd1 = oAdd1.Replace(vbCrLf, "")
                     End If
                 End If
                 If (rAddress.Contains(vbCrLf)) Then
                     oAdd2 = Trim(rAddress.Substring(0, rAddress.IndexOf(vbCrLf)))
-                    oCity = Trim(rAddress.Substring(rAddress.IndexOf(vbCrLf) + 1, rAddress.Length - (rAddress.IndexOf(vbCrLf) + 1)))
+                    oCity = Trim(rAddress.Substring(rAddress.IndexOf(vbCrLf) + 2, rAddress.Length - (rAddress.IndexOf(vbCrLf) + 2)))
                     If oAdd2.Contains(vbCrLf) Then
                         oAdd2 = oAdd2.Replace(vbCrLf, "")
                     End If
                     If oCity.Contains(vbCrLf) Then
-                        oAdd2 = String.Concat(oAdd2, oCity.Substring(0, oCity.IndexOf(vbCrLf)))
+                        oAdd2 = String.Concat(oAdd2, " ", oCity.Substring(0, oCity.IndexOf(vbCrLf)))
                         oCity = oCity.Substring(oCity.IndexOf(vbCrLf), oCity.Length - oCity.IndexOf(vbCrLf))
                         If (oCity.Contains(vbCrLf)) Then
                             oCity = oCity.Replace(vbCrLf, "")
@@ -558,9 +559,9 @@ Partial Module modMain
             docVal.setLastModDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, True, logs, objLog)
             If (Not String.IsNullOrEmpty("TCode")) Then
                 oldCode = Cleaner.cleanText(GetDataField(dr, "TCode"), logs, objLog)
-                ' Any TCode missing from the mapping throws here, and the empty Catch below ends
-                ' this document with no insert and nothing logged. Receipt rows already stored
-                ' before the failure stay in place.
+                ' Any TCode missing from the mapping throws here, and the Catch below logs it and
+                ' ends this document with no insert. Receipt rows already stored before a later
+                ' failure stay in place.
                 instCode = instMap.Item(oldCode)
                 Dim allowMulti As Boolean = False
                 docVal.setInstrumentCode(conDest, instCode, allowMulti, logs, objLog)
@@ -640,6 +641,7 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
+            WriteConversionLog(iDocID, objLog.DocNumber, oldCode, instCode, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred creating document record", GlobalMethods.ConversionSections.Documents.ToString(), GlobalMethods.EventType.Exception.ToString())
         End Try
     End Sub
 

@@ -106,8 +106,8 @@ Partial Module modMain
 
     Private Function loadDocumentFromReader(reader As IDataReader) As Document
         Dim retVal As New Document
-        retVal.DocID = reader.GetOrdinal("DocID")
-        retVal.DocNum = reader.GetOrdinal("DocNumber")
+        retVal.DocID = reader("DocID")
+        retVal.DocNum = reader("DocNumber") & ""
         Return retVal
     End Function
 
@@ -203,7 +203,8 @@ Partial Module modMain
             Dim oldCode As String = ""
             Dim newCode As String = ""
             oldCode = rdrText("OldCode")
-            newCode = rdrText("NewCode")
+            ' An empty NewCode maps the old code to no instrument, which the validator logs.
+            newCode = rdrText("NewCode") & ""
             ' Dictionary.Add throws on a repeated key, so each OldCode may appear only once in the
             ' mapping file.
             dirInstrMap.Add(oldCode, newCode)

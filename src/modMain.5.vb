@@ -82,23 +82,23 @@ Partial Module modMain
             If Not String.IsNullOrEmpty(returnAddress) Then
                 If returnAddress.Contains(vbCrLf) Then
                     returnTo = returnAddress.Substring(0, returnAddress.IndexOf(vbCrLf))
-                    returnAddress = Trim(returnAddress.Substring(returnAddress.IndexOf(vbCrLf) + 1, returnAddress.Length - (returnAddress.IndexOf(vbCrLf) + 1)))
+                    returnAddress = Trim(returnAddress.Substring(returnAddress.IndexOf(vbCrLf) + 2, returnAddress.Length - (returnAddress.IndexOf(vbCrLf) + 2)))
                 End If
                 If returnAddress.Contains(vbCrLf) Then
                     returnAdd1 = Trim(returnAddress.Substring(0, returnAddress.IndexOf(vbCrLf)))
-                    returnAddress = Trim(returnAddress.Substring(returnAddress.IndexOf(vbCrLf) + 1, returnAddress.Length - (returnAddress.IndexOf(vbCrLf) + 1)))
+                    returnAddress = Trim(returnAddress.Substring(returnAddress.IndexOf(vbCrLf) + 2, returnAddress.Length - (returnAddress.IndexOf(vbCrLf) + 2)))
                     If returnAdd1.Contains(vbCrLf) Then
                         returnAdd1 = returnAdd1.Replace(vbCrLf, "")
                     End If
                 End If
                 If returnAddress.Contains(vbCrLf) Then
                     returnAdd2 = Trim(returnAddress.Substring(0, returnAddress.IndexOf(vbCrLf)))
-                    returnCity = Trim(returnAddress.Substring(returnAddress.IndexOf(vbCrLf) + 1, returnAddress.Length - (returnAddress.IndexOf(vbCrLf) + 1)))
+                    returnCity = Trim(returnAddress.Substring(returnAddress.IndexOf(vbCrLf) + 2, returnAddress.Length - (returnAddress.IndexOf(vbCrLf) + 2)))
                     If returnAdd2.Contains(vbCrLf) Then
                         returnAdd2 = returnAdd2.Replace(vbCrLf, "")
                     End If
                     If returnCity.Contains(vbCrLf) Then
-                        returnAdd2 &= returnCity.Substring(0, returnCity.IndexOf(vbCrLf))
+                        returnAdd2 &= " " & returnCity.Substring(0, returnCity.IndexOf(vbCrLf))
                         returnCity = returnCity.Substring(returnCity.IndexOf(vbCrLf), returnCity.Length - returnCity.IndexOf(vbCrLf))
                         If returnCity.Contains(vbCrLf) Then
                             returnCity = returnCity.Replace(vbCrLf, "")
@@ -241,9 +241,9 @@ Partial Module modMain
             End If
             ' The covenant copy reuses the original's dates, parties and amounts. It goes under
             ' the SVQ department with no receipt and an empty file number, so the fee is not
-            ' counted twice.
+            ' counted twice. It is made only when the original was stored, as it links to it.
             Dim cloneDoc As ConversionStorage.Domain.Document
-            If relatedProcessed Then
+            If relatedProcessed AndAlso docID > 0 Then
                 cloneDoc = New ConversionStorage.Domain.Document With
                             {.DocNum = cloneDocID,
                              .RecDateTime = doc.RecDateTime,
@@ -321,6 +321,12 @@ Partial Module modMain
         Catch ex As Exception
             ' At this point docID is 0 if the failure happened before the document was stored.
             WriteConversionLog(docID, clog.DocNumber, instCode, instrument, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred creating document record", ConversionSections.Documents.ToString(), EventType.Exception.ToString())
+            ' This record's logs are stored with it, so that none is left for the next record.
+            For Each log As ConversionLog In logs
+                log.DocID = docID
+            Next
+            ConversionLogProvider.StoreConversionLogs(logs)
+            logs.Clear()
         End Try
     End Sub
 
@@ -445,118 +451,124 @@ Partial Module modMain
             cmdSrcImg.Parameters.AddWithValue("@IndexID", companyID)
             Dim drImg As OleDbDataReader = cmdSrcImg.ExecuteReader()
             Dim docID As Integer
-            Dim docNum As String
+            Dim docNum As String = String.Empty
             Dim legDesc As String
             While drImg.Read
-                docID = 0
-                ' The NIB number is recomputed for every image row because each insert raises the
-                ' count. For example, 41 existing NIB documents give "NIB0000042".
-                sStatement = "SELECT COUNT(*) FROM Documents WHERE DocNumber LIKE 'NIB%'"
-                cmdDest.CommandText = sStatement
-                docCount = Val(cmdDest.ExecuteScalar() & "") + 1
-                docNum = docCount.ToString()
-                docNum = "NIB" & docNum.PadLeft(7, "0"c)
-
-                legDesc = drImg("Description") & ""
-                UpdateStatus("Converting NIB Plat Doc " & docNum, False)
-
-
-                Dim doc As New ConversionStorage.Domain.Document
-                doc.DocNum = docNum
-                ' Plat documents have no recording date of their own, so they get the default
-                ' date.
-                doc.RecDateTime = defaultRecordDate
-                doc.DeptID = deptID
-                doc.DateCreated = Now
-                doc.CreatorID = 1
-                doc.DateModified = Now
-
-
-                If InsertDocRecord(conDest, doc) > 0 Then
-
-                    docID = GetNewRecordID(conDest, "Documents")
-
-                    'Create Document Instrument
-                    Dim instrument As New DocumentInstrument
-
-                    instrument.DocumentId = docID
-                    instrument.InstrumentId = instID
-                    instrument.Book = String.Empty
-                    instrument.Page = String.Empty
-                    instrument.IsPrimary = True
-                    ConversionStorage.DataController.DocumentInstruments.StoreDocumentInstrument(instrument)
-
-                    InsertEventLogs(conDest, docID, docNum, 1, 0)
-
-                    'Create legal
-                    Dim legal As New Legal
-                    legal.DocID = docID
-                    legal.SubdivisionID = legalID
-                    legal.Block = block
-                    legal.LegalSort = 1
-                    legal.Notes = legDesc
-                    ConversionStorage.DataController.legals.StoreLegal(legal)
-
-                    'Start importing the images
-                    Dim zenratorTIFFUtil As New TIFFUtility()
-
-                    Dim imgSubFolder As String
-
-                    Dim imageFolder As String = frmMain.txtSrcImages.Text
-
-                    If Not imageFolder.EndsWith("\") Then imageFolder &= "\"
-
-                    Dim DocVolume As Object = drImg(sImageFileField) & ""
-                    ' A null AcquireDate fails this conversion. Any exception here ends processing
-                    ' of this plat's remaining image rows.
-                    Dim DocDate As Date = drImg("AcquireDate")
-                    Dim iDocPageCount As Integer = Val(drImg(sImagePageNumberField) & "")
-
-                    ' This builds nested folders from the year, the unpadded month and the
-                    ' unpadded day. The escaped backslash in the format string produces a literal
-                    ' "\" between them.
-                    imgSubFolder = Format(DocDate, "yyyy\\M\\d")
-                    imageFolder = imageFolder & imgSubFolder
-
-                    ' The multi-page TIFF is split into page files in a subfolder named after the
-                    ' new document number, starting at page 1.
-                    zenratorTIFFUtil.SplitMultiPageTiff(imageFolder & "\" & DocVolume,
-                                                docNum, 1, imageFolder & "\" & docNum)
-                    ' The source multi-page file is deleted only when the option is checked, and
-                    ' only after the split.
-                    If frmMain.chkDeleteMultipage.Checked Then System.IO.File.Delete(imageFolder & "\" & DocVolume)
-
-                    sStatement = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+                Try
+                    docID = 0
+                    ' The NIB number is recomputed for every image row because each insert raises the
+                    ' count. For example, 41 existing NIB documents give "NIB0000042".
+                    sStatement = "SELECT COUNT(*) FROM Documents WHERE DocNumber LIKE 'NIB%'"
                     cmdDest.CommandText = sStatement
-                    ' The destination root is the resource_path option with "\Images\" appended.
-                    Dim destFolder As String = cmdDest.ExecuteScalar() & "\Images\"
+                    docCount = Val(cmdDest.ExecuteScalar() & "") + 1
+                    docNum = docCount.ToString()
+                    docNum = "NIB" & docNum.PadLeft(7, "0"c)
 
-                    Dim DocDir As New System.IO.DirectoryInfo(imageFolder & "\" & docNum)
+                    legDesc = drImg("Description") & ""
+                    UpdateStatus("Converting NIB Plat Doc " & docNum, False)
 
-                    ' The loop runs for the page count stored in the source row, not for the
-                    ' number of files the split produced.
-                    For i As Integer = 1 To iDocPageCount
-                        Dim image As New ConversionStorage.Domain.Image
-                        ' Page files are named by document number plus a 4-digit page. For
-                        ' example, page 3 of NIB0000042 is "NIB0000042-0003.tif".
-                        image.FileName = docNum & "-" & i.ToString().PadLeft(4, "0"c) & ".tif"
-                        image.PageNumber = i
-                        image.DocID = docID
-                        ' Every NIB plat image is stored under the same fixed relative path.
-                        image.RelativePath = "NIB\1800\1\1"
-                        SetAndMoveImages(image, imageFolder & "\" & docNum, destFolder & image.RelativePath, conDest, importAction)
 
-                        ' The per-document split folder is removed once all of its files have been
-                        ' moved out, so the delete only runs on an empty folder.
-                        If DocDir.GetFiles().Count = 0 Then
-                            DocDir.Delete()
-                        End If
-                    Next
+                    Dim doc As New ConversionStorage.Domain.Document
+                    doc.DocNum = docNum
+                    ' Plat documents have no recording date of their own, so they get the default
+                    ' date.
+                    doc.RecDateTime = defaultRecordDate
+                    doc.DeptID = deptID
+                    doc.DateCreated = Now
+                    doc.CreatorID = 1
+                    doc.DateModified = Now
 
-                End If
+
+                    If InsertDocRecord(conDest, doc) > 0 Then
+
+                        docID = GetNewRecordID(conDest, "Documents")
+
+                        'Create Document Instrument
+                        Dim instrument As New DocumentInstrument
+
+                        instrument.DocumentId = docID
+                        instrument.InstrumentId = instID
+                        instrument.Book = String.Empty
+                        instrument.Page = String.Empty
+                        instrument.IsPrimary = True
+                        ConversionStorage.DataController.DocumentInstruments.StoreDocumentInstrument(instrument)
+
+                        InsertEventLogs(conDest, docID, docNum, 1, 0)
+
+                        'Create legal
+                        Dim legal As New Legal
+                        legal.DocID = docID
+                        legal.SubdivisionID = legalID
+                        legal.Block = block
+                        legal.LegalSort = 1
+                        legal.Notes = legDesc
+                        ConversionStorage.DataController.legals.StoreLegal(legal)
+
+                        'Start importing the images
+                        Dim zenratorTIFFUtil As New TIFFUtility()
+
+                        Dim imgSubFolder As String
+
+                        Dim imageFolder As String = frmMain.txtSrcImages.Text
+
+                        If Not imageFolder.EndsWith("\") Then imageFolder &= "\"
+
+                        Dim DocVolume As Object = drImg(sImageFileField) & ""
+                        ' A null AcquireDate fails this image row's conversion; it is logged below.
+                        Dim DocDate As Date = drImg("AcquireDate")
+                        Dim iDocPageCount As Integer = Val(drImg(sImagePageNumberField) & "")
+
+                        ' This builds nested folders from the year, the unpadded month and the
+                        ' unpadded day. The escaped backslash in the format string produces a literal
+                        ' "\" between them.
+                        imgSubFolder = Format(DocDate, "yyyy\\M\\d")
+                        imageFolder = imageFolder & imgSubFolder
+
+                        ' The multi-page TIFF is split into page files in a subfolder named after the
+                        ' new document number, starting at page 1.
+                        zenratorTIFFUtil.SplitMultiPageTiff(imageFolder & "\" & DocVolume,
+                                                    docNum, 1, imageFolder & "\" & docNum)
+                        ' The source multi-page file is deleted only when the option is checked, and
+                        ' only after the split.
+                        If frmMain.chkDeleteMultipage.Checked Then System.IO.File.Delete(imageFolder & "\" & DocVolume)
+
+                        sStatement = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+                        cmdDest.CommandText = sStatement
+                        ' The destination root is the resource_path option with "\Images\" appended.
+                        Dim destFolder As String = cmdDest.ExecuteScalar() & "\Images\"
+
+                        Dim DocDir As New System.IO.DirectoryInfo(imageFolder & "\" & docNum)
+
+                        ' The loop runs for the page count stored in the source row, not for the
+                        ' number of files the split produced.
+                        For i As Integer = 1 To iDocPageCount
+                            Dim image As New ConversionStorage.Domain.Image
+                            ' Page files are named by document number plus a 4-digit page. For
+                            ' example, page 3 of NIB0000042 is "NIB0000042-0003.tif".
+                            image.FileName = docNum & "-" & i.ToString().PadLeft(4, "0"c) & ".tif"
+                            image.PageNumber = i
+                            image.DocID = docID
+                            ' Every NIB plat image is stored under the same fixed relative path.
+                            image.RelativePath = "NIB\1800\1\1"
+                            SetAndMoveImages(image, imageFolder & "\" & docNum, destFolder & image.RelativePath, conDest, importAction)
+
+                            ' The per-document split folder is removed once all of its files have been
+                            ' moved out, so the delete only runs on an empty folder.
+                            If DocDir.GetFiles().Count = 0 Then
+                                DocDir.Delete()
+                            End If
+                        Next
+
+                    End If
+                Catch ex As Exception
+                    ' A failing image row is logged, and the plat's next image rows are still converted.
+                    WriteConversionLog(docID, docNum, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred converting NIB plat document", ConversionSections.Documents.ToString(), EventType.Exception.ToString())
+                End Try
             End While
+            drImg.Close()
 
         Catch ex As Exception
+            WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred converting NIB plat index", ConversionSections.Documents.ToString(), EventType.Exception.ToString())
         End Try
 
     End Sub

@@ -29,7 +29,7 @@ Partial Module modMain
         deptID = GlobalMethods.GetDepartmentID(conDest, "NIB")
         Dim instrumentID As Integer = GlobalMethods.GetInstID(conDest, "NIB")
         Dim qry As String
-        Dim newDocName As String
+        Dim newDocName As String = String.Empty
         Dim condo As String
         Dim legalSec As String
         Dim numPages As Integer
@@ -53,8 +53,7 @@ Partial Module modMain
         Else
             copyOrMove = GlobalMethods.CopyOrMoveImage.CopyOverwrite
         End If
-        ' Any exception ends the method, and image rows not yet read for this index are not
-        ' processed.
+        ' An exception is logged; one in an image row ends only that row.
         Try
             ' Source images are indexed as "U-" plus the unplat index, so an UnplatIndex of 152 is
             ' looked up as IndexID "U-152".
@@ -96,118 +95,125 @@ Partial Module modMain
 
 
             Do While drImages.Read
-                session = 0
-                ' The next NIB number is one more than the count of NIB documents already stored.
-                ' It is recomputed for every row, after the previous insert, so 41 existing
-                ' documents give instID 42 and the name "NIB0000042".
-                qry = "SELECT COUNT(*) FROM Documents WHERE DocNumber LIKE 'NIB%'"
-
-                cmdDestination.CommandText = qry
-                instID = Val(cmdDestination.ExecuteScalar & "") + 1
-                newDocName = instID.ToString()
-                newDocName = "NIB" & newDocName.PadLeft(7, "0"c)
-                ' The image row's Description becomes the notes on the legal record.
-                condo = drImages("Description") & ""
-
-                'Insert Document Record
-                GlobalMethods.UpdateStatus("Converting NIB Unplat Doc " & newDocName, False)
-
-                newDoc = New Document
-                newDoc.DocNum = newDocName
-                newDoc.RecDateTime = defaultRecordDate
-                newDoc.DeptID = deptID
-                newDoc.DateCreated = Now()
-                newDoc.CreatorID = 1
-                newDoc.DateModified = Now()
-
-                ' Child records are written only when the insert reports at least one row. The new
-                ' key is read back right after it, before any other insert on this connection.
-                If InsertDocRecord(conDest, newDoc) > 0 Then
-                    session = GlobalMethods.GetNewRecordID(conDest, "Documents")
-                    'Insert Document Instrument Record
-
-                    newDocInst = New DocumentInstrument
-                    newDocInst.DocumentId = session
-                    newDocInst.InstrumentId = instrumentID
-                    newDocInst.Book = String.Empty
-                    newDocInst.Page = String.Empty
-                    newDocInst.IsPrimary = True
-
-                    DocumentInstruments.StoreDocumentInstrument(newDocInst)
-
-                    GlobalMethods.InsertEventLogs(conDest, session, newDocName, 1, 0)
-                    'Insert Legal Record
-                    legalImage = New ConversionStorage.Domain.Legal
-                    legalImage.DocID = session
-                    legalImage.Sec = legalSec
-                    legalImage.Twp = legalTwp
-                    legalImage.Rge = legalRge
-                    legalImage.LegalSort = 1
-                    legalImage.Notes = condo
-                    legals.StoreLegal(legalImage)
-                    'Insert Images
-
-                    tiff = New ZENRATORImaging.TIFFUtility
-
-
-                    'Reset path
-                    sDestFolder = frmMain.txtSrcImages.Text
-                    If Not sDestFolder.EndsWith("\") Then
-                        sDestFolder &= "\"
-                    End If
-
-                    fileName = drImages(sImageFileField) & ""
-                    recordDate = drImages("AcquireDate")
-                    numPages = Val(drImages(sImagePageNumberField) & "")
-
-                    ' In .NET format strings "\\" writes a literal backslash, so an AcquireDate of
-                    ' 7 March 2015 gives "2015\3\7". Month and day are not zero padded, so the
-                    ' image folders must be named the same way.
-                    sDestFolder &= Format(recordDate, "yyyy\\M\\d")
-
-
-                    tiff.SplitMultiPageTiff(sDestFolder & "\" & fileName, newDocName, 1, sDestFolder & "\" & newDocName)
-
-                    ' The multipage source is deleted only after it has been split.
-                    If frmMain.chkDeleteMultipage.Checked Then
-                        IO.File.Delete(sDestFolder & "\" & fileName)
-                    End If
-
-                    qry = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+                Try
+                    session = 0
+                    ' The next NIB number is one more than the count of NIB documents already stored.
+                    ' It is recomputed for every row, after the previous insert, so 41 existing
+                    ' documents give instID 42 and the name "NIB0000042".
+                    qry = "SELECT COUNT(*) FROM Documents WHERE DocNumber LIKE 'NIB%'"
 
                     cmdDestination.CommandText = qry
+                    instID = Val(cmdDestination.ExecuteScalar & "") + 1
+                    newDocName = instID.ToString()
+                    newDocName = "NIB" & newDocName.PadLeft(7, "0"c)
+                    ' The image row's Description becomes the notes on the legal record.
+                    condo = drImages("Description") & ""
+
+                    'Insert Document Record
+                    GlobalMethods.UpdateStatus("Converting NIB Unplat Doc " & newDocName, False)
+
+                    newDoc = New Document
+                    newDoc.DocNum = newDocName
+                    newDoc.RecDateTime = defaultRecordDate
+                    newDoc.DeptID = deptID
+                    newDoc.DateCreated = Now()
+                    newDoc.CreatorID = 1
+                    newDoc.DateModified = Now()
+
+                    ' Child records are written only when the insert reports at least one row. The new
+                    ' key is read back right after it, before any other insert on this connection.
+                    If InsertDocRecord(conDest, newDoc) > 0 Then
+                        session = GlobalMethods.GetNewRecordID(conDest, "Documents")
+                        'Insert Document Instrument Record
+
+                        newDocInst = New DocumentInstrument
+                        newDocInst.DocumentId = session
+                        newDocInst.InstrumentId = instrumentID
+                        newDocInst.Book = String.Empty
+                        newDocInst.Page = String.Empty
+                        newDocInst.IsPrimary = True
+
+                        DocumentInstruments.StoreDocumentInstrument(newDocInst)
+
+                        GlobalMethods.InsertEventLogs(conDest, session, newDocName, 1, 0)
+                        'Insert Legal Record
+                        legalImage = New ConversionStorage.Domain.Legal
+                        legalImage.DocID = session
+                        legalImage.Sec = legalSec
+                        legalImage.Twp = legalTwp
+                        legalImage.Rge = legalRge
+                        legalImage.LegalSort = 1
+                        legalImage.Notes = condo
+                        legals.StoreLegal(legalImage)
+                        'Insert Images
+
+                        tiff = New ZENRATORImaging.TIFFUtility
 
 
-                    ' A null resource_path still yields "\Images\", because concatenation with &
-                    ' treats Nothing as an empty string.
-                    resourcePath = cmdDestination.ExecuteScalar & "\Images\"
-                    dirInfo = New IO.DirectoryInfo(sDestFolder & "\" & newDocName)
-
-                    'Move/Copy the images
-
-                    For i = 1 To numPages
-                        docImage = New ConversionStorage.Domain.Image
-                        ' Example: page 3 of NIB0000042 is "NIB0000042-0003.tif". The page count
-                        ' comes from PageCount, not from the files found on disk.
-                        docImage.FileName = newDocName & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
-                        docImage.PageNumber = i
-                        docImage.DocID = session
-                        ' This path is fixed and matches defaultRecordDate (1/1/1800), not the
-                        ' AcquireDate used to find the source file, so every NIB page goes into
-                        ' the same destination folder.
-                        docImage.RelativePath = "NIB\1800\1\1"
-
-                        SetAndMoveImages(docImage, sDestFolder & "\" & newDocName, resourcePath & docImage.RelativePath, conDest, copyOrMove)
-                        ' Only an empty folder is removed, so it stays for as long as any page
-                        ' file is left in it.
-                        If dirInfo.GetFiles.Count = 0 Then
-                            dirInfo.Delete()
+                        'Reset path
+                        sDestFolder = frmMain.txtSrcImages.Text
+                        If Not sDestFolder.EndsWith("\") Then
+                            sDestFolder &= "\"
                         End If
-                    Next
-                End If
+
+                        fileName = drImages(sImageFileField) & ""
+                        recordDate = drImages("AcquireDate")
+                        numPages = Val(drImages(sImagePageNumberField) & "")
+
+                        ' In .NET format strings "\\" writes a literal backslash, so an AcquireDate of
+                        ' 7 March 2015 gives "2015\3\7". Month and day are not zero padded, so the
+                        ' image folders must be named the same way.
+                        sDestFolder &= Format(recordDate, "yyyy\\M\\d")
+
+
+                        tiff.SplitMultiPageTiff(sDestFolder & "\" & fileName, newDocName, 1, sDestFolder & "\" & newDocName)
+
+                        ' The multipage source is deleted only after it has been split.
+                        If frmMain.chkDeleteMultipage.Checked Then
+                            IO.File.Delete(sDestFolder & "\" & fileName)
+                        End If
+
+                        qry = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+
+                        cmdDestination.CommandText = qry
+
+
+                        ' A null resource_path still yields "\Images\", because concatenation with &
+                        ' treats Nothing as an empty string.
+                        resourcePath = cmdDestination.ExecuteScalar & "\Images\"
+                        dirInfo = New IO.DirectoryInfo(sDestFolder & "\" & newDocName)
+
+                        'Move/Copy the images
+
+                        For i = 1 To numPages
+                            docImage = New ConversionStorage.Domain.Image
+                            ' Example: page 3 of NIB0000042 is "NIB0000042-0003.tif". The page count
+                            ' comes from PageCount, not from the files found on disk.
+                            docImage.FileName = newDocName & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
+                            docImage.PageNumber = i
+                            docImage.DocID = session
+                            ' This path is fixed and matches defaultRecordDate (1/1/1800), not the
+                            ' AcquireDate used to find the source file, so every NIB page goes into
+                            ' the same destination folder.
+                            docImage.RelativePath = "NIB\1800\1\1"
+
+                            SetAndMoveImages(docImage, sDestFolder & "\" & newDocName, resourcePath & docImage.RelativePath, conDest, copyOrMove)
+                            ' Only an empty folder is removed, so it stays for as long as any page
+                            ' file is left in it.
+                            If dirInfo.GetFiles.Count = 0 Then
+                                dirInfo.Delete()
+                            End If
+                        Next
+                    End If
+                Catch ex As Exception
+                    ' A failing image row is logged, and the index's next image rows are still converted.
+                    ConversionLogWriter.LogException(session, newDocName, GlobalMethods.ConversionSections.Documents, "Exception occurred converting NIB unplat document", ex, GlobalMethods.EventType.Exception)
+                End Try
             Loop
+            drImages.Close()
 
         Catch ex As Exception
+            ConversionLogWriter.LogException(0, String.Empty, GlobalMethods.ConversionSections.Documents, "Exception occurred converting NIB unplat index", ex, GlobalMethods.EventType.Exception)
         End Try
 
     End Sub
@@ -616,6 +622,11 @@ Partial Module modMain
             relatedDocImage.setRelatedDocNumber(GlobalMethods.GetDataField(dr, relatedDocIdField))
             relDocImage = New ConversionStorage.Domain.RelatedDocument
             relDocImage = relatedDocImage.Validate
+            ' A link from no converted document or to no number is not stored; it is logged.
+            If relDocImage Is Nothing Then
+                GlobalMethods.WriteConversionLog(newDocId, instrNum, GlobalMethods.GetDataField(dr, relatedDocIdField), String.Empty, String.Empty, String.Empty, "Related document link not stored", GlobalMethods.ConversionSections.RelatedDocs.ToString(), GlobalMethods.EventType.Validation.ToString())
+                Return
+            End If
             relDocId = GlobalMethods.GetKeyId(con, relDocImage.RelatedDocNumber)
             If relDocId > 0 Then
                 relDocImage.RelatedDocID = relDocId
@@ -624,6 +635,7 @@ Partial Module modMain
             GlobalMethods.UpdateStatus("Converting related documents for " & instrNum, cntr, ttl, False)
             relatedDocs.StoreRelatedDoc(relDocImage)
         Catch ex As Exception
+            ConversionLogWriter.LogException(newDocId, instrNum, GlobalMethods.ConversionSections.RelatedDocs, "Exception occurred writing related document", ex, GlobalMethods.EventType.Exception)
         End Try
     End Sub
 
@@ -647,6 +659,11 @@ Partial Module modMain
             relatedDocImage.setRelatedDocNumber(GlobalMethods.GetDataField(dr, relatedDocField))
             relDocImage = New ConversionStorage.Domain.RelatedDocument
             relDocImage = relatedDocImage.Validate
+            ' A link from no converted document or to no number is not stored; it is logged.
+            If relDocImage Is Nothing Then
+                GlobalMethods.WriteConversionLog(newDocId, instrNum, GlobalMethods.GetDataField(dr, relatedDocField), String.Empty, String.Empty, String.Empty, "Related document link not stored", GlobalMethods.ConversionSections.RelatedDocs.ToString(), GlobalMethods.EventType.Validation.ToString())
+                Return
+            End If
             ' When the related number resolves to a destination document, only its ID is kept and
             ' the number is cleared. Otherwise the number text alone is stored.
             relDocId = GlobalMethods.GetKeyId(con, relDocImage.RelatedDocNumber)
@@ -657,6 +674,7 @@ Partial Module modMain
             GlobalMethods.UpdateStatus("Converting related documents for " & instrNum, cntr, ttl, False)
             relatedDocs.StoreRelatedDoc(relDocImage)
         Catch ex As Exception
+            ConversionLogWriter.LogException(newDocId, instrNum, GlobalMethods.ConversionSections.RelatedDocs, "Exception occurred writing related document", ex, GlobalMethods.EventType.Exception)
         End Try
     End Sub
 

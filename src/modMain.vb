@@ -745,6 +745,8 @@ Partial Module modMain
             ' process the current customer
             ProcessCustomers(dr, conDest, current, total, logs)
         End While
+        ' Entries left by failing last rows have no later row to store them.
+        If logs.Any() Then ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
 
         dr.Close()
         oleConsrc.Dispose()

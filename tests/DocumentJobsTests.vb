@@ -2,7 +2,7 @@ Public Class DocumentJobsTests
 
     ''' <summary>
     ''' Source and destination rows for the document jobs: departments Recording (1) and SVQ (2);
-    ''' instruments WD (1), SVQ (2), LIEN (3), L.STL (4); the map D -> WD, L.STL -> lien; tblInstr
+    ''' instruments WD (1), SVQ (2), LIEN (3), L.STL (4); the map D -> WD, L.STL -> lien, Z -> (empty); tblInstr
     ''' 0001200034 (fee 25 on receipt 1), 0001200035 (fee 10 on receipt 2, covenant 1234),
     ''' 0001200036 (TCode XX, not in the map), 0000500007 (L.STL) and the mortgage M000123 of 1999
     ''' (fee 5 and MAMTC fee 2 with registration "  REG-77 " on receipt 3); empty tblReferral. "lien"
@@ -35,7 +35,7 @@ Public Class DocumentJobsTests
             INSERT INTO tblCshReceiptDetails VALUES ('M000123', 3, 'REC', 5, 90000, NULL)
             INSERT INTO tblCshReceiptDetails VALUES ('M000123', 3, 'MAMTC', 2, NULL, '  REG-77 ')
             INSERT INTO tblSalesInstr VALUES ('0001200035', '1234')")
-        h.Sql.WriteTextFile("Text", "Instrument Mapping.csv", "OldCode,NewCode" & vbLf & "D,WD" & vbLf & "L.STL,lien" & vbLf)
+        h.Sql.WriteTextFile("Text", "Instrument Mapping.csv", "OldCode,NewCode" & vbLf & "D,WD" & vbLf & "L.STL,lien" & vbLf & "Z," & vbLf)
     End Sub
 
     Private Const DocInstrumentsQuery As String = "SELECT d.DocNumber, i.Code, di.Book, di.Page FROM DocInstruments di JOIN Documents d ON d.DocID = di.DocID JOIN Instruments i ON i.InstrumentID = di.InstrumentID ORDER BY di.DocID"
@@ -58,6 +58,8 @@ Public Class DocumentJobsTests
                          h.Rows("SELECT r.ReceiptNumber, f.Amount, d.DocNumber FROM Fees f JOIN Receipts r ON r.ReceiptID = f.ReceiptID JOIN Documents d ON d.DocID = f.DocID ORDER BY f.FeeID"))
             Assert.Equal({"12-35|1234"}, h.Rows("SELECT d.DocNumber, r.DocNumber FROM RelatedDocs x JOIN Documents d ON d.DocID = x.DocID JOIN Documents r ON r.DocID = x.RelatedDocID"))
             Assert.Equal({"12-36|XX|Exception occurred creating document record"}, h.Rows("SELECT DocNumber, OriginalValue, Comment FROM ConversionLog WHERE Type = 'Exception'"))
+            ' The address lines split on CRLF need no cleaning.
+            Assert.Equal({"First  deed"}, h.Rows("SELECT OriginalValue FROM ConversionLog WHERE Comment = 'Cleaned text'"))
         End Using
     End Sub
 

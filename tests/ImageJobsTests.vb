@@ -253,23 +253,35 @@ Public Class ImageJobsTests
             h.Sql.RunSql("Dest", "INSERT INTO Subdivisions (Code, Name) VALUES ('OAK', 'Oak Park')")
             h.Sql.RunSql("Src", "CREATE TABLE tblNIBPlatIndex (PlatIndex INT, PlatCode NVARCHAR(20), Block NVARCHAR(20))
                 INSERT INTO tblNIBPlatIndex VALUES (1, 'OAK', 'BLOCK123')
+                INSERT INTO tblNIBPlatIndex VALUES (2, 'OAK', 'B2')
                 CREATE TABLE tblNIBUnplatIndex (UnplatIndex INT, Section NVARCHAR(10), Township NVARCHAR(20), [Range] NVARCHAR(20))
                 INSERT INTO tblNIBUnplatIndex VALUES (7, '5', 'T12N', 'R3W')
+                INSERT INTO tblNIBUnplatIndex VALUES (8, '6', 'T1N', 'R1W')
                 INSERT INTO tblDocuments VALUES ('P-1', 'RODNIB', 'plat-b.tif', 1, '2014-01-02', 2, 'Plan B')
                 INSERT INTO tblDocuments VALUES ('P-1', 'RODNIB', 'plat-a.tif', 2, '2014-01-02', 1, 'Plan A')
-                INSERT INTO tblDocuments VALUES ('U-7', 'RODNIB', 'unplat.tif', 3, '2014-01-02', 1, 'Survey')")
+                INSERT INTO tblDocuments VALUES ('U-7', 'RODNIB', 'unplat.tif', 3, '2014-01-02', 1, 'Survey')
+                INSERT INTO tblDocuments VALUES ('P-2', 'RODNIB', 'plat-b.tif', 1, NULL, 1, 'No date')
+                INSERT INTO tblDocuments VALUES ('P-2', 'RODNIB', 'plat-b.tif', 1, '2014-01-02', 2, 'Plan C')
+                INSERT INTO tblDocuments VALUES ('U-8', 'RODNIB', 'gone.tif', 1, '2014-01-02', 1, 'Gone')
+                INSERT INTO tblDocuments VALUES ('U-8', 'RODNIB', 'plat-b.tif', 1, '2014-01-02', 2, 'Survey 2')")
             Dim src As String = h.Folder & "/source/2014/1/2/"
             MakeTiff(src & "plat-a.tif", 2)
             MakeTiff(src & "plat-b.tif", 1)
             MakeTiff(src & "unplat.tif", 3)
             Assert.Contains("NIB documents: finished", h.Run("NIB documents"))
-            Assert.Equal({"1|NIB0000001|3|1/1/1800 12:00:00 AM|2|NIB", "2|NIB0000002|3|1/1/1800 12:00:00 AM|1|NIB", "3|NIB0000003|3|1/1/1800 12:00:00 AM|3|NIB"},
+            Assert.Equal({"1|NIB0000001|3|1/1/1800 12:00:00 AM|2|NIB", "2|NIB0000002|3|1/1/1800 12:00:00 AM|1|NIB", "3|NIB0000003|3|1/1/1800 12:00:00 AM|0|NIB",
+                          "4|NIB0000004|3|1/1/1800 12:00:00 AM|1|NIB", "5|NIB0000005|3|1/1/1800 12:00:00 AM|3|NIB", "6|NIB0000006|3|1/1/1800 12:00:00 AM|0|NIB",
+                          "7|NIB0000007|3|1/1/1800 12:00:00 AM|1|NIB"},
                          h.Rows("SELECT d.DocID, DocNumber, d.DepartmentID, RecordDateTime, Pages, Code FROM Documents d JOIN DocInstruments i ON i.DocID = d.DocID JOIN Instruments n ON n.InstrumentID = i.InstrumentID ORDER BY d.DocID"))
-            Assert.Equal({"1|1|BLOCK12||||Plan A", "2|1|BLOCK12||||Plan B", "3|||05|T12N|R3W|Survey"},
+            Assert.Equal({"1|1|BLOCK12||||Plan A", "2|1|BLOCK12||||Plan B", "3|1|B2||||No date", "4|1|B2||||Plan C", "5|||05|T12N|R3W|Survey",
+                          "6|||06|T1N|R1W|Gone", "7|||06|T1N|R1W|Survey 2"},
                          h.Rows("SELECT DocID, SubdivisionID, Block, Sec, Twp, Rge, Notes FROM Legals ORDER BY DocID"))
-            Assert.Equal(6, h.Dest("SELECT * FROM Images WHERE RelativePath = 'NIB\1800\1\1'").Rows.Count)
+            Assert.Equal(8, h.Dest("SELECT * FROM Images WHERE RelativePath = 'NIB\1800\1\1'").Rows.Count)
             Dim dest As String = h.Folder & "/res/Images/NIB/1800/1/1/"
-            Assert.Equal({5, 10, 5, 5, 10, 15}, {"1-0001", "1-0002", "2-0001", "3-0001", "3-0002", "3-0003"}.Select(Function(f) Bar(dest & "NIB000000" & f & ".tif")))
+            Assert.Equal({5, 10, 5, 5, 5, 10, 15, 5}, {"1-0001", "1-0002", "2-0001", "4-0001", "5-0001", "5-0002", "5-0003", "7-0001"}.Select(Function(f) Bar(dest & "NIB000000" & f & ".tif")))
+            ' A row without a date or image file is logged and the next row of its index is still converted.
+            Assert.Equal({"3|NIB0000003|Exception occurred converting NIB plat document", "6|NIB0000006|Exception occurred converting NIB unplat document"},
+                         h.Rows("SELECT DocID, DocNumber, Comment FROM ConversionLog WHERE Type = 'Exception'"))
         End Using
     End Sub
 

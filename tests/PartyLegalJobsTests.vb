@@ -87,6 +87,8 @@ Public Class PartyLegalJobsTests
                 INSERT INTO tblReferral VALUES ('888', '1001')")
             Assert.Contains("Related documents: finished", h.Run("Related documents"))
             Assert.Equal({"2|1|", "1||777"}, h.Rows("SELECT DocID, RelatedDocID, RelatedDocNumber FROM RelatedDocs ORDER BY RelatedDocsID"))
+            Assert.Equal({"2|1002||RelatedDocs", "0|888|1001|RelatedDocs"},
+                         h.Rows("SELECT DocID, DocNumber, OriginalValue, ConversionSection FROM ConversionLog WHERE Comment = 'Related document link not stored'"))
         End Using
     End Sub
 
