@@ -34,12 +34,17 @@ Partial Module modMain
             ' A missing source file is skipped without a log entry or a database row.
             If File.Exists(src & currentimage) Then
 
-                ' File.Move throws if the target file exists. Any exception here is logged with
-                ' the same message, and the loop continues.
+                ' File.Move throws if the target file exists; that is logged and the loop
+                ' continues. Any other failure places no file: it is logged with its cause and the
+                ' image is not stored.
                 If cpymv = GlobalMethods.CopyOrMoveImage.Move Then
                     Try
                         File.Move(src & currentimage, docfolder + "\" + newname)
                     Catch ex As Exception
+                        If Not File.Exists(docfolder + "\" + newname) Then
+                            frmMain.WriteLogEntry(newname & " image file not placed: " & ex.Message)
+                            Continue For
+                        End If
                         frmMain.WriteLogEntry(newname & " image file already exists")
                     End Try
                 ElseIf cpymv = GlobalMethods.CopyOrMoveImage.CopySkip Then
@@ -48,6 +53,10 @@ Partial Module modMain
                         ' existing file keeps its content and the source is left in place.
                         File.Copy(src & currentimage, docfolder + "\" + newname, False)
                     Catch ex As Exception
+                        If Not File.Exists(docfolder + "\" + newname) Then
+                            frmMain.WriteLogEntry(newname & " image file not placed: " & ex.Message)
+                            Continue For
+                        End If
                         frmMain.WriteLogEntry(newname & " image file already exists")
                     End Try
                 Else
@@ -66,8 +75,8 @@ Partial Module modMain
                 End If
 
 
-                ' The database step runs whenever the source file existed, even if the move or
-                ' copy above failed and was only logged. The same DocID and page pair is stored
+                ' The database step runs whenever the source file existed and a file is at the
+                ' target, even one that was there already. The same DocID and page pair is stored
                 ' only once, so a second image with that pair is placed on disk but not stored.
                 If Not GlobalMethods.ImageExists(con, docid, page) Then
                     DataController.Images.StoreImage(im)

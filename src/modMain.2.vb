@@ -148,11 +148,11 @@ Partial Module modMain
                         'We want to store the historical folder and use the returned new ID to set the
                         'parentID and we'll reuse the same listing validator to save on object creation
                         ConversionStorage.DataController.HistoricalIndexListings.StoreHistoricalIndexListing(validListing)
+                        ' The new ID is read back from the table rather than returned by the store
+                        ' call. Nothing else may insert into HistoricalIndexListings between the store
+                        ' and this read.
+                        indexListingID = GetNewRecordID(conDest, "HistoricalIndexListings")
                     End If
-                    ' The new ID is read back from the table rather than returned by the store
-                    ' call. Nothing else may insert into HistoricalIndexListings between the store
-                    ' and this read.
-                    indexListingID = GetNewRecordID(conDest, "HistoricalIndexListings")
                 End If
             Else
                 ' Each level's parent is the listing ID found or created for the level before it.
@@ -169,8 +169,12 @@ Partial Module modMain
                         'We want to store the historical folder and use the returned new ID to set the
                         'parentID and we'll reuse the same listing validator to save on object creation
                         ConversionStorage.DataController.HistoricalIndexListings.StoreHistoricalIndexListing(validListing)
+                        indexListingID = GetNewRecordID(conDest, "HistoricalIndexListings")
+                    Else
+                        ' A rejected (empty) name stores no folder; the chain goes on from the
+                        ' level before it.
+                        indexListingID = parentID
                     End If
-                    indexListingID = GetNewRecordID(conDest, "HistoricalIndexListings")
                 End If
 
             End If

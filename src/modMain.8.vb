@@ -422,7 +422,6 @@ Partial Module modMain
         '***** ONLY PROCESS FILES >= DATE *****
         Dim strCriteria As String = ""
         Dim strDate As String = frmMain.txtDate.Text
-        'Modified the IndexId criteria below dt. 03/30/2018.
 
         Dim JoinString As String = ""
         ' The inner join keeps only documents that have a matching tblRedaction row.
@@ -438,7 +437,7 @@ Partial Module modMain
         End If
 
         '***** BUILD DB COMMAND STATEMENT *****
-        strSQL = "SELECT tblDocuments.*, ImageFolder FROM tblDocuments INNER JOIN tblDocType ON tblDocuments.DocTypeID = tblDocType.DocTypeID " & JoinString & " WHERE tblDocuments.DocTypeID IN('RODDOCS','RODSVQ') " & strCriteria & "AND IndexID = '0130000503' ORDER BY AcquireDate"
+        strSQL = "SELECT tblDocuments.*, ImageFolder FROM tblDocuments INNER JOIN tblDocType ON tblDocuments.DocTypeID = tblDocType.DocTypeID " & JoinString & " WHERE tblDocuments.DocTypeID IN('RODDOCS','RODSVQ') " & strCriteria & " ORDER BY AcquireDate"
 
         ' Rows are ordered by AcquireDate, so the oldest documents are processed first.
         cmdSrc.CommandText = strSQL
@@ -461,6 +460,7 @@ Partial Module modMain
             ProcessImages(dr, conSrc, conDest, cmdDest, savePath, imgPath, copyOrMove, imgCounter, imgCount, prepLogs)
         End While
 
+        dr.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
 

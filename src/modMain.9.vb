@@ -198,6 +198,7 @@ Partial Module modMain
                     End If
                     images.setFileName(fileName)
                     images.setPageNumber(GetDocPages(conDest, docID) + 1)
+                    images.setRestrictedFlag(IsRestrictedInstrument(conDest, instrumentid))
                     imgList.Add(images.Validate)
                 End If
             Else
@@ -209,6 +210,7 @@ Partial Module modMain
                     img.DocID = docID
                     img.PageNumber = pgnumber
                     img.RelativePath = lRelPath
+                    img.IsRestricted = IsRestrictedInstrument(conDest, instrumentid)
                     ' Pages are numbered in the order GetFiles returns the files, not by their
                     ' names. The third file for attachment "123-45" becomes "123-45-0003.tif".
                     img.FileName = attachmentID & "-" & pgnumber.ToString.PadLeft(4, "0") & ".tif"
@@ -306,7 +308,7 @@ Partial Module modMain
                 If dir2.GetFiles.Count = 0 Then dir2.Delete()
             End If
         Catch ex As Exception
-
+            ConversionLogWriter.LogException(docID, GetDataField(dr, sImageDocumentNumField), ConversionSections.Images, "Exception occurred converting images", ex, EventType.Exception)
         End Try
 
     End Sub
@@ -571,6 +573,12 @@ Partial Module modMain
                     ' source stays in place.
                     File.Move(src & file1, dest & "\" & newFile)
                 Catch ex As Exception
+                    ' Any other failure leaves no file at the destination: it is logged with its
+                    ' cause and no image row is stored.
+                    If Not File.Exists(dest & "\" & newFile) Then
+                        frmMain.WriteLogEntry(newFile & " image file not placed: " & ex.Message)
+                        Exit Sub
+                    End If
                     frmMain.WriteLogEntry(newFile & " image file already exists")
                 End Try
 
@@ -580,6 +588,10 @@ Partial Module modMain
                     ' records it.
                     File.Copy(src & file1, dest & "\" & newFile, False)
                 Catch ex As Exception
+                    If Not File.Exists(dest & "\" & newFile) Then
+                        frmMain.WriteLogEntry(newFile & " image file not placed: " & ex.Message)
+                        Exit Sub
+                    End If
                     frmMain.WriteLogEntry(newFile & " image file already exists")
                 End Try
             Else
@@ -595,7 +607,7 @@ Partial Module modMain
             End If
             ' The image row is stored and the page count recalculated only when no row exists for
             ' this DocID and page, so reruns add no duplicate pages. This step runs even when the
-            ' move or copy above was caught.
+            ' move or copy above was caught because the target already existed.
             If Not ImageExists(con, docID, pageNum) Then
                 ConversionStorage.DataController.Images.StoreImage(img)
                 UpdateDocPages(con, docID, GetDocPages(con, docID))

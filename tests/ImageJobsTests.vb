@@ -111,20 +111,29 @@ Public Class ImageJobsTests
         Using h = NewHarness()
             Global.WelvoVio.My.MySettings.Default.SplitTiffsInAdvance = "Yes"
             ConvertedDoc(h, "2013-100", "0130000503")
+            ' A second converted document, and a third whose page folder is missing (logged).
+            ConvertedDoc(h, "2013-101", "0130000504")
+            ConvertedDoc(h, "2013-102", "0130000505")
+            h.Sql.RunSql("Dest", "INSERT INTO Instruments (Code, Name, DepartmentID, IsRestricted) VALUES ('SVQ', 'Covenant', 2, 1)
+                INSERT INTO DocInstruments (DocID, InstrumentID, Book, IsPrimary) VALUES (2, 3, '', 1)")
             Dim src As String = h.Folder & "/source/"
             MakeTiff(src & "RODDOCS/2013/3/7/0130000503/0130000503-0001.tif", 1)
             MakeTiff(src & "RODDOCS/2013/3/7/0130000503/0130000503-0002.tif", 1)
             MakeTiff(src & "RODSVQ/2014/1/2/0130000503/0130000503-0001.tif", 1)
+            MakeTiff(src & "RODDOCS/2013/3/8/0130000504/0130000504-0001.tif", 1)
             h.Sql.RunSql("Src", "INSERT INTO tblDocuments VALUES ('0130000503', 'RODDOCS', NULL, 2, '2013-03-07', 1, NULL)
                 INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', NULL, 1, '2014-01-02', 1, NULL)
+                INSERT INTO tblDocuments VALUES ('0130000504', 'RODDOCS', NULL, 1, '2013-03-08', 1, NULL)
+                INSERT INTO tblDocuments VALUES ('0130000505', 'RODDOCS', NULL, 1, '2013-03-09', 1, NULL)
                 INSERT INTO tblRedaction VALUES ('0130000503', 'RODDOCS', 2, 10, 30, 2, 12)")
             Dim log As String = h.Run("Images")
             Assert.Contains("Images: finished", log)
-            Assert.Equal({"1|2013-100|1|2", "2|1300-503|2|1"}, h.Rows("SELECT DocID, DocNumber, DepartmentID, Pages FROM Documents ORDER BY DocID"))
-            Assert.Equal({"2|1300|503|IO"}, h.Rows("SELECT d.DocID, d.Book, d.Page, n.Code FROM DocInstruments d JOIN Instruments n ON n.InstrumentID = d.InstrumentID"))
-            Assert.Equal({"1|Recording", "2|SVQ"}, h.Rows("SELECT DocID, Department FROM ConversionKey WHERE DocumentID = '0130000503' ORDER BY DocID"))
-            Assert.Equal({"1|1|0130000503-0001.tif|Recording\2013\Mar\07", "1|2|0130000503-0002.tif|Recording\2013\Mar\07", "2|1|0130000503-0001.tif|SVQ\1800\Jan\01"},
-                         h.Rows("SELECT DocID, PageNumber, FileName, RelativePath FROM Images ORDER BY ImageID"))
+            Assert.Equal({"1|2013-100|1|2", "2|2013-101|1|1", "3|2013-102|1|", "4|1300-503|2|1"}, h.Rows("SELECT DocID, DocNumber, DepartmentID, Pages FROM Documents ORDER BY DocID"))
+            Assert.Equal({"2|||SVQ", "4|1300|503|IO"}, h.Rows("SELECT d.DocID, d.Book, d.Page, n.Code FROM DocInstruments d JOIN Instruments n ON n.InstrumentID = d.InstrumentID"))
+            Assert.Equal({"1|Recording", "4|SVQ"}, h.Rows("SELECT DocID, Department FROM ConversionKey WHERE DocumentID = '0130000503' ORDER BY DocID"))
+            Assert.Equal({"1|1|0130000503-0001.tif|Recording\2013\Mar\07|False", "1|2|0130000503-0002.tif|Recording\2013\Mar\07|False", "2|1|0130000504-0001.tif|Recording\2013\Mar\07|True",
+                          "4|1|0130000503-0001.tif|SVQ\1800\Jan\01|False"}, h.Rows("SELECT DocID, PageNumber, FileName, RelativePath, IsRestricted FROM Images ORDER BY ImageID"))
+            Assert.Equal({"3|0130000505|Images|Exception occurred converting images"}, h.Rows("SELECT DocID, DocNumber, ConversionSection, Comment FROM ConversionLog"))
             Dim dest As String = h.Folder & "/res/Images/"
             Assert.Empty(Rects(dest & "Recording/2013/Mar/07/0130000503-0001.tif"))
             Assert.Equal({"10,2,20,10"}, Rects(dest & "Recording/2013/Mar/07/0130000503-0002.tif"))
@@ -140,19 +149,23 @@ Public Class ImageJobsTests
             h.Sql.RunSql("Dest", "INSERT INTO Instruments (Code, Name, DepartmentID, IsRestricted) VALUES ('SVQ', 'Covenant', 2, 1)
                 INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime) VALUES ('130000503', 2, '2014-01-02')
                 INSERT INTO DocInstruments (DocID, InstrumentID, Book, IsPrimary) VALUES (2, 3, '', 0)")
+            ConvertedDoc(h, "2013-101", "0130000504")
             Dim src As String = h.Folder & "/source/"
             MakeTiff(src & "RODDOCS/2013/3/7/0130000503.tif", 3)
+            MakeTiff(src & "RODDOCS/2013/3/8/0130000504.tif", 2)
             MakeTiff(src & "RODSVQ/2014/1/2/svq.tif", 1)
             MakeTiff(src & "RODSVQ/2014/1/3/cov.tif", 2)
             h.Sql.RunSql("Src", "INSERT INTO tblDocuments VALUES ('0130000503', 'RODDOCS', '0130000503.tif', 3, '2013-03-07', 1, NULL)
                 INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'scans\svq.tif', 1, '2014-01-02', 1, NULL)
-                INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'cov.tif', 2, '2014-01-03', 2, NULL)")
+                INSERT INTO tblDocuments VALUES ('0130000503', 'RODSVQ', 'cov.tif', 2, '2014-01-03', 2, NULL)
+                INSERT INTO tblDocuments VALUES ('0130000504', 'RODDOCS', '0130000504.tif', 2, '2013-03-08', 1, NULL)")
             Dim log As String = h.Run("Images")
             Assert.Contains("Images: finished", log)
-            Assert.Equal({"1|2013-100|4", "2|130000503|3"}, h.Rows("SELECT DocID, DocNumber, Pages FROM Documents ORDER BY DocID"))
+            Assert.Equal({"1|2013-100|4", "2|130000503|3", "3|2013-101|2"}, h.Rows("SELECT DocID, DocNumber, Pages FROM Documents ORDER BY DocID"))
             Assert.Equal({"1|2|0130000503-0002.tif|Recording\2013\Mar\07|False", "1|3|0130000503-0003.tif|Recording\2013\Mar\07|False",
-                          "1|4|0130000503-0004.tif|Recording\2013\Mar\07|False", "2|1|svq.tif|SVQ\2014\Jan\02|False",
-                          "2|2|0130000503-0002.tif|SVQ\2014\Jan\02|True", "2|3|0130000503-0003.tif|SVQ\2014\Jan\02|True"},
+                          "1|4|0130000503-0004.tif|Recording\2013\Mar\07|False", "2|1|svq.tif|SVQ\2014\Jan\02|True",
+                          "2|2|0130000503-0002.tif|SVQ\2014\Jan\02|True", "2|3|0130000503-0003.tif|SVQ\2014\Jan\02|True",
+                          "3|1|0130000504-0001.tif|Recording\2013\Mar\07|False", "3|2|0130000504-0002.tif|Recording\2013\Mar\07|False"},
                          h.Rows("SELECT DocID, PageNumber, FileName, RelativePath, IsRestricted FROM Images WHERE FileName <> 'old.tif' ORDER BY DocID, PageNumber"))
             Dim dest As String = h.Folder & "/res/Images/"
             Assert.Equal({5, 10, 15}, {2, 3, 4}.Select(Function(p) Bar(dest & "Recording/2013/Mar/07/0130000503-000" & p & ".tif")))
@@ -278,16 +291,19 @@ Public Class ImageJobsTests
         Using h = NewHarness()
             h.Sql.RunSql("Src", "INSERT INTO tblNewIndex VALUES ('1', '5', '1900\Vol1', 'a.tif', 1)
                 INSERT INTO tblNewIndex VALUES ('6', '9', '1900\Vol1', 'b.tif', 2)
-                INSERT INTO tblNewIndex VALUES ('1', '3', '1900\Vol2', 'c.tif', 1)")
-            For Each f As String In {"1900/Vol1/a.tif", "1900/Vol1/b.tif", "1900/Vol2/c.tif"}
+                INSERT INTO tblNewIndex VALUES ('1', '3', '1900\Vol2', 'c.tif', 1)
+                INSERT INTO tblNewIndex VALUES ('1', '2', '1900\\Vol3', 'd.tif', 1)")
+            For Each f As String In {"1900/Vol1/a.tif", "1900/Vol1/b.tif", "1900/Vol2/c.tif", "1900/Vol3/d.tif"}
                 MakeTiff(h.Folder & "/source/" & f, 1)
             Next
             Assert.Contains("Historical index: finished", h.Run("Historical index"))
-            Assert.Equal({"1|1900|", "2|Vol1|1", "3|Vol2|1"}, h.Rows("SELECT IndexListingID, Name, ParentID FROM HistoricalIndexListings ORDER BY IndexListingID"))
+            ' The empty level of "1900\\Vol3" is skipped: Vol3 goes under 1900.
+            Assert.Equal({"1|1900|", "2|Vol1|1", "3|Vol2|1", "4|Vol3|1"}, h.Rows("SELECT IndexListingID, Name, ParentID FROM HistoricalIndexListings ORDER BY IndexListingID"))
             Assert.Equal({"2|0001.tif|Historical Index\1900\Vol1|1", "2|0002.tif|Historical Index\1900\Vol1|2", "3|0003.tif|Historical Index\1900\Vol2|1"},
-                         h.Rows("SELECT IndexListingID, FileName, RelativePath, PageNumber FROM HistoricalIndexImages ORDER BY IndexImageID"))
+                         h.Rows("SELECT IndexListingID, FileName, RelativePath, PageNumber FROM HistoricalIndexImages WHERE IndexImageID < 4 ORDER BY IndexImageID"))
+            Assert.Equal({"4|0004.tif|1"}, h.Rows("SELECT IndexListingID, FileName, PageNumber FROM HistoricalIndexImages WHERE IndexImageID = 4"))
             Dim dest As String = h.Folder & "/res/Images/Historical Index/1900/"
-            Assert.True({"Vol1/0001.tif", "Vol1/0002.tif", "Vol2/0003.tif"}.All(Function(f) File.Exists(dest & f)))
+            Assert.True({"Vol1/0001.tif", "Vol1/0002.tif", "Vol2/0003.tif", "Vol3/0004.tif"}.All(Function(f) File.Exists(dest & f)))
         End Using
     End Sub
 
