@@ -332,7 +332,7 @@ Partial Module modMain
         cmdDest.CommandText = sql
         ' A null resource_path leaves just "\Images\"; "D:\Res" gives "D:\Res\Images\".
         Dim tPath As String = cmdDest.ExecuteScalar & "\Images\"
-        sql = "SELECT  * FROM tblRedaction WHERE DocTypeID IN ('RODDOCS','RODSVQ') and indexid in ('0128200716','0128200762','0128200848')ORDER BY DocTypeID, IndexID, Page"
+        sql = "SELECT  * FROM tblRedaction WHERE DocTypeID IN ('RODDOCS','RODSVQ') ORDER BY DocTypeID, IndexID, Page"
         cmdSrc.CommandText = sql
         adpt.SelectCommand = cmdSrc
         ' The table is filled only to count rows for the progress display; the rows are then read
@@ -432,11 +432,13 @@ Partial Module modMain
         ' the current culture.
         If Not String.IsNullOrEmpty(dt1) Then dt1 = Format(DateValue(dt1), "yyyy-MM-dd") & " 00:00:00"
         If Not String.IsNullOrEmpty(startDoc) Then
-            where = " WHERE DocNumber > '" & startDoc & "'"
+            where = " AND DocNumber > ?"
+            cmdSrc.Parameters.AddWithValue("@DocNumber", startDoc)
         ElseIf Not String.IsNullOrEmpty(dt1) Then
-            where = " WHERE filedate > '" & dt1 & "'"
+            where = " AND filedate > ?"
+            cmdSrc.Parameters.AddWithValue("@filedate", dt1)
         End If
-        Dim sql As String = "SELECT tblDocuments.*, ImageFolder FROM tblDocuments INNER JOIN tblDocType ON tblDocuments.DocTypeID = tblDocType.DocTypeID  WHERE tblDocuments.DocTypeID IN('RODDOCS','RODNIB','RODSVQ') AND AcquireDate Between '1/1/2013' AND '12/31/2014' ORDER BY IndexID"
+        Dim sql As String = "SELECT tblDocuments.*, ImageFolder FROM tblDocuments INNER JOIN tblDocType ON tblDocuments.DocTypeID = tblDocType.DocTypeID  WHERE tblDocuments.DocTypeID IN('RODDOCS','RODNIB','RODSVQ')" & where & " ORDER BY IndexID"
         cmdSrc.CommandText = sql
         adpt.SelectCommand = cmdSrc
         adpt.Fill(dt)
@@ -483,8 +485,8 @@ Partial Module modMain
 
         Dim where As String = String.Empty
         Dim startDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(startDoc) Then where = " WHERE DocNumber > '" & startDoc & "'"
-        Dim sql As String = "SELECT publicid, instrumentnumber, bookreel, pageframe, pages, imagedirectory FROM [publicexport.csv] WHERE publicid IN (85847,85848,85849,85850,85851,85852,85853,85854,85855,85856,85857,85858,85859,85860,85861,85862,85863,85864,85865)"
+        If Not String.IsNullOrEmpty(startDoc) Then where = " WHERE DocNumber > ?" : cmdSrc.Parameters.AddWithValue("@DocNumber", startDoc)
+        Dim sql As String = "SELECT publicid, instrumentnumber, bookreel, pageframe, pages, imagedirectory FROM [publicexport.csv]" & where
 
         cmdSrc.CommandText = sql
         adpt.SelectCommand = cmdSrc
@@ -537,8 +539,8 @@ Partial Module modMain
                 TiffUtil.SplitMultiPageTiff(targ & "\" & imageFileKsar, documentLegal, startPage, imageFile & "\" & documentLegal)
 
                 ' The multipage original is deleted only when the box is checked, and only after
-                ' the split call returned.
-                If frmMain.chkDeleteMultipage.Checked Then
+                ' the split wrote its first page (an image it cannot open is only logged).
+                If frmMain.chkDeleteMultipage.Checked AndAlso File.Exists(imageFile & "\" & documentLegal & "\" & documentLegal & "-" & startPage.ToString.PadLeft(4, "0"c) & ".tif") Then
                     File.Delete(targ & "\" & imageFileKsar)
                 End If
             End If

@@ -93,14 +93,19 @@ Public Class ImageJobsTests
             MakeTiff(src & "RODDOCS/2015/1/5/0130000999.tif", 2)
             h.Sql.RunSql("Src", "INSERT INTO tblDocuments VALUES ('0130000503', 'RODDOCS', '0130000503.tif', 3, '2013-03-07', 1, NULL)
                 INSERT INTO tblDocuments VALUES ('P-1', 'RODNIB', 'P-1.tif', 2, '2014-12-31', 1, NULL)
-                INSERT INTO tblDocuments VALUES ('0130000999', 'RODDOCS', '0130000999.tif', 2, '2015-01-05', 1, NULL)")
+                INSERT INTO tblDocuments VALUES ('0130000999', 'RODDOCS', '0130000999.tif', 2, '2015-01-05', 1, NULL)
+                INSERT INTO tblDocuments VALUES ('0120000001', 'RODDOCS', '0120000001.tif', 2, '2013-01-02', 1, NULL)
+                ALTER TABLE tblDocuments ADD DocNumber NVARCHAR(20)
+                UPDATE tblDocuments SET DocNumber = IndexID")
+            h.Form.txtStartDoc.Text = "0130000000"
             Dim log As String = h.Run("Split multi-page TIFFs in advance")
             Assert.Contains("Split multi-page TIFFs in advance: finished", log)
             Dim folder As String = src & "RODDOCS/2013/3/7/0130000503/"
             Assert.Equal({"0130000503-0002.tif", "0130000503-0003.tif", "0130000503-0004.tif"}, Directory.GetFiles(folder).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
             Assert.Equal({5, 10, 15}, {2, 3, 4}.Select(Function(p) Bar(folder & "0130000503-000" & p & ".tif")))
             Assert.Equal({"P-1-0001.tif", "P-1-0002.tif"}, Directory.GetFiles(src & "RODNIB/2014/12/31/P-1").Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
-            Assert.False(Directory.Exists(src & "RODDOCS/2015/1/5/0130000999"))
+            Assert.Equal(2, Directory.GetFiles(src & "RODDOCS/2015/1/5/0130000999").Length)
+            Assert.False(Directory.Exists(src & "RODDOCS/2013/1/2/0120000001"))
             Assert.Equal("Yes", Global.WelvoVio.My.MySettings.Default.SplitTiffsInAdvance)
             Assert.Equal("Yes", h.Form.txtTiffsSplit.Text)
         End Using
@@ -214,14 +219,18 @@ Public Class ImageJobsTests
                 MakeTiff(folder & "r-000" & p & ".tif", 1)
                 h.Sql.RunSql("Dest", "INSERT INTO Images (DocID, PageNumber, FileName, RelativePath) VALUES (1, " & p & ", 'r-000" & p & ".tif', 'Recording\2013\Mar\07')")
             Next
+            ConvertedDoc(h, "2013-201", "0199999999")
+            MakeTiff(folder & "s-0001.tif", 1)
+            h.Sql.RunSql("Dest", "INSERT INTO Images (DocID, PageNumber, FileName, RelativePath) VALUES (2, 1, 's-0001.tif', 'Recording\2013\Mar\07')")
             Dim log As String = h.Run("Redactions")
             Assert.Contains("Redactions: finished", noDocument)
             Assert.Contains("Redactions: finished", log)
             Assert.Equal({"10,2,20,10", "40,0,10,5"}, Rects(folder & "r-0001.tif"))
             Assert.Equal({"0,0,20,10"}, Rects(folder & "r-0002.tif"))
             Assert.Equal(5, Bar(folder & "r-0002.tif"))
+            Assert.Equal({"0,0,9,9"}, Rects(folder & "s-0001.tif"))
             Assert.Equal({"0128200716|Redactions|No document found for redaction on 0128200716", "0128200762|Redactions|No document found for redaction on 0128200762",
-                          "0128200762|Redactions|No document found for redaction on 0128200762"},
+                          "0199999999|Redactions|No document found for redaction on 0199999999", "0128200762|Redactions|No document found for redaction on 0128200762"},
                          h.Rows("SELECT DocNumber, ConversionSection, Comment FROM ConversionLog ORDER BY ConversionLogID"))
         End Using
     End Sub
@@ -232,18 +241,23 @@ Public Class ImageJobsTests
     Public Sub SplitFromExportListWritesPagesBesideTheSourceAndDeletesItOnlyWhenChecked(deleteMultipage As Boolean)
         Using h = NewHarness()
             h.Form.chkDeleteMultipage.Checked = deleteMultipage
-            h.Sql.WriteTextFile("Text", "publicexport.csv", "publicid,instrumentnumber,bookreel,pageframe,pages,imagedirectory" & vbLf &
-                                "85847,2013,12,34,2,\\192.168.1.5\exports\2013\85847.tif" & vbLf & "99999,2013,12,35,2,\\192.168.1.5\exports\2013\99999.tif")
+            h.Form.txtStartDoc.Text = "201312-33"
+            h.Sql.WriteTextFile("Text", "publicexport.csv", "publicid,instrumentnumber,bookreel,pageframe,pages,imagedirectory,DocNumber" & vbLf &
+                                "85847,2013,12,34,2,\\192.168.1.5\exports\2013\85847.tif,201312-34" & vbLf & "99999,2013,12,35,2,\\192.168.1.5\exports\2013\99999.tif,201312-35" & vbLf &
+                                "85848,2013,12,30,2,\\192.168.1.5\exports\2013\85848.tif,201312-30" & vbLf & "85850,2013,12,36,1,\\192.168.1.5\exports\2013\85850.tif,201312-36")
             ConvertedDoc(h, "201312-34", "k", pages:=1)
             Dim folder As String = h.Folder & "/source/exports/2013/"
             MakeTiff(folder & "85847.tif", 2)
             MakeTiff(folder & "99999.tif", 2)
+            File.WriteAllText(folder & "85850.tif", "not an image")
             Assert.Contains("Split TIFFs from export list: finished", h.Run("Split TIFFs from export list"))
             Assert.Equal({"201312-34-0002.tif", "201312-34-0003.tif"}, Directory.GetFiles(folder & "201312-34").Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
             Assert.Equal({5, 10}, {2, 3}.Select(Function(p) Bar(folder & "201312-34/201312-34-000" & p & ".tif")))
             Assert.Equal(Not deleteMultipage, File.Exists(folder & "85847.tif"))
-            Assert.True(File.Exists(folder & "99999.tif"))
-            Assert.False(Directory.Exists(folder & "201312-35"))
+            Assert.Equal(Not deleteMultipage, File.Exists(folder & "99999.tif"))
+            Assert.Equal({5, 10}, {1, 2}.Select(Function(p) Bar(folder & "201312-35/201312-35-000" & p & ".tif")))
+            Assert.False(Directory.Exists(folder & "201312-30"))
+            Assert.True(File.Exists(folder & "85850.tif"))
         End Using
     End Sub
 

@@ -80,7 +80,6 @@ Public Class ImageRedactions
         Try
             Dim xmp As New Formatters.XmpFormatter
             Dim encoder As New Atalasoft.Imaging.Codec.TiffEncoder(CType(2, Atalasoft.Imaging.Codec.TiffCompression))
-            Dim imgStream As IO.FileStream
 
             ctlr.Open(imagePath)
 
@@ -106,16 +105,17 @@ Public Class ImageRedactions
 
                 ctlr.Annotations.Layers(0).Items.Add(rectangle)
             Next
-            ' The result is written back over the same file the image was read from.
-            imgStream = New IO.FileStream(imagePath, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.Read)
             ' Xmp must be set before Save so the annotation packet is written into the re-encoded
             ' TIFF.
             encoder.Xmp = ctlr.Annotations.Save(xmp)
-            encoder.Save(imgStream, ctlr.Image, Nothing)
-            imgStream.Close()
-            imgStream.Dispose()
+            ' The result replaces the file the image was read from: Create empties it first, so no
+            ' bytes of a longer original are left after the new image.
+            Using imgStream As New IO.FileStream(imagePath, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.Read)
+                encoder.Save(imgStream, ctlr.Image, Nothing)
+            End Using
         Finally
             If Not ctlr Is Nothing Then ctlr.Dispose()
+            tif.Dispose()
         End Try
     End Sub
 End Class

@@ -49,23 +49,26 @@ Public Class TIFFUtility
             ' bm stays Nothing when opening failed, so no pages are written.
             If bm IsNot Nothing Then
                 intNumPages = bm.GetFrameCount(FrameDimension.Page)
-                For i = 1 To intNumPages
-                    ' Pages are numbered from 1 and padded to four digits: page 3 of A12 is saved
-                    ' as A12-0003.tif.
-                    tiffFile = docNumber & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
+                Try
+                    For i = 1 To intNumPages
+                        ' Pages are numbered from 1 and padded to four digits: page 3 of A12 is saved
+                        ' as A12-0003.tif.
+                        tiffFile = docNumber & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
 
-                    ' Frames are zero-based while i is one-based.
-                    bm.SelectActiveFrame(FrameDimension.Page, i - 1)
-                    'here is where we will build the annotation map xmp packet
-                    If Not annHandler Is Nothing Then annHandler.Invoke(bm, docNumber, i)
+                        ' Frames are zero-based while i is one-based.
+                        bm.SelectActiveFrame(FrameDimension.Page, i - 1)
+                        'here is where we will build the annotation map xmp packet
+                        If Not annHandler Is Nothing Then annHandler.Invoke(bm, docNumber, i)
 
-                    ' Saved from a copy of the selected frame: libgdiplus writes every frame of bm.
-                    Using pageFile As New FileStream(destinationPath & tiffFile, FileMode.Create), page As New Bitmap(bm)
-                        page.Save(pageFile, tiffInfo, ep)
-                    End Using
-                Next
-                ' The stream stays open until the bitmap is disposed.
-                bm.Dispose() : fs.Dispose()
+                        ' Saved from a copy of the selected frame: libgdiplus writes every frame of bm.
+                        Using pageFile As New FileStream(destinationPath & tiffFile, FileMode.Create), page As New Bitmap(bm)
+                            page.Save(pageFile, tiffInfo, ep)
+                        End Using
+                    Next
+                Finally
+                    ' The stream stays open until the bitmap is disposed.
+                    bm.Dispose() : fs.Dispose()
+                End Try
             End If
         End If
     End Sub
@@ -98,19 +101,22 @@ Public Class TIFFUtility
 
             If bm IsNot Nothing Then
                 intNumPages = bm.GetFrameCount(FrameDimension.Page)
-                For i = 1 To intNumPages
-                    tiffFile = docNumber & "-" & (startPage + i - 1).ToString.PadLeft(4, "0"c) & ".tif"
+                Try
+                    For i = 1 To intNumPages
+                        tiffFile = docNumber & "-" & (startPage + i - 1).ToString.PadLeft(4, "0"c) & ".tif"
 
-                    bm.SelectActiveFrame(FrameDimension.Page, i - 1)
-                    ' Unlike the other overload, the destination folder is created on demand.
-                    If Not Directory.Exists(destinationPath) Then
-                        Directory.CreateDirectory(destinationPath)
-                    End If
-                    Using pageFile As New FileStream(destinationPath & "\" & tiffFile, FileMode.Create), page As New Bitmap(bm)
-                        page.Save(pageFile, tiffInfo, ep)
-                    End Using
-                Next
-                bm.Dispose() : fs.Dispose()
+                        bm.SelectActiveFrame(FrameDimension.Page, i - 1)
+                        ' Unlike the other overload, the destination folder is created on demand.
+                        If Not Directory.Exists(destinationPath) Then
+                            Directory.CreateDirectory(destinationPath)
+                        End If
+                        Using pageFile As New FileStream(destinationPath & "\" & tiffFile, FileMode.Create), page As New Bitmap(bm)
+                            page.Save(pageFile, tiffInfo, ep)
+                        End Using
+                    Next
+                Finally
+                    bm.Dispose() : fs.Dispose()
+                End Try
             End If
         End If
     End Sub
