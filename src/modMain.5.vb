@@ -307,27 +307,22 @@ Partial Module modMain
                 End If
             End If
 
-            ' All logs collected for this record are stamped with the main document's ID. The list
-            ' is then cleared so the next record starts empty.
-            If logs.Any() Then
-                For Each log As ConversionLog In logs
-                    log.DocID = docID
-                Next
-
-                ConversionLogProvider.StoreConversionLogs(logs)
-                logs.Clear()
-            End If
-
         Catch ex As Exception
             ' At this point docID is 0 if the failure happened before the document was stored.
             WriteConversionLog(docID, clog.DocNumber, instCode, instrument, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred creating document record", ConversionSections.Documents.ToString(), EventType.Exception.ToString())
-            ' This record's logs are stored with it, so that none is left for the next record.
+        End Try
+
+        ' All logs collected for this record are stamped with the main document's ID (0 if it was
+        ' not stored), also after an exception. The list is then cleared so the next record starts
+        ' empty.
+        If logs.Any() Then
             For Each log As ConversionLog In logs
                 log.DocID = docID
             Next
+
             ConversionLogProvider.StoreConversionLogs(logs)
             logs.Clear()
-        End Try
+        End If
     End Sub
 
     ''' <summary>
