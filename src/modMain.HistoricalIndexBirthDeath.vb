@@ -50,11 +50,11 @@ Partial Module modMain
         Dim copyOrMove As GlobalMethods.CopyOrMoveImage
         Dim folders As List(Of String)
         Dim j As Integer
-        Dim temp1 As String
-        Dim temp2 As String
-        Dim destinationRootFolder As String
+        Dim remainingPath As String
+        Dim levelName As String
+        Dim sourceRootFolder As String
 
-        Dim tempNumber As String
+        Dim indexRelativePath As String
 
         'I get these values
         fileName = file.ToString().PadLeft(4, "0"c) & ".tif"
@@ -82,10 +82,10 @@ Partial Module modMain
         relativePath = String.Empty
         If Not IsDBNull(dr("ImgPath")) Then relativePath = Trim(dr("ImgPath"))
 
-        ' tempNumber is taken before the trailing backslash is added. It is both the folder under
+        ' indexRelativePath is taken before the trailing backslash is added. It is both the folder under
         ' Images and the relative path stored on the image row. For example, ImgPath "1900\Vol1"
         ' gives "Historical Index\1900\Vol1".
-        tempNumber = "Historical Index\" & relativePath
+        indexRelativePath = "Historical Index\" & relativePath
 
         ' After this line relativePath always ends in "\". An empty ImgPath therefore becomes "\",
         ' and the split below turns that into a single empty folder name.
@@ -96,29 +96,29 @@ Partial Module modMain
 
         If Not String.IsNullOrEmpty(relativePath) Then
 
-            temp1 = relativePath
+            remainingPath = relativePath
 
-            If temp1.Contains("\") Then
+            If remainingPath.Contains("\") Then
 
                 ' Splits the path into one name per level, in order. For example, "1900\Vol1\"
                 ' gives "1900" and then "Vol1". Two backslashes in a row produce an empty name for
                 ' that level.
-                While temp1.Contains("\")
+                While remainingPath.Contains("\")
 
-                    temp2 = temp1.Substring(0, temp1.IndexOf("\") + 1)
+                    levelName = remainingPath.Substring(0, remainingPath.IndexOf("\") + 1)
 
-                    temp1 = temp1.Substring(temp2.Length, temp1.Length - temp2.Length)
+                    remainingPath = remainingPath.Substring(levelName.Length, remainingPath.Length - levelName.Length)
 
-                    If temp2.EndsWith("\") Then
-                        temp2 = temp2.Substring(0, temp2.Length - 1)
+                    If levelName.EndsWith("\") Then
+                        levelName = levelName.Substring(0, levelName.Length - 1)
                     End If
 
-                    folders.Add(temp2)
+                    folders.Add(levelName)
 
                 End While
 
-                If Not String.IsNullOrEmpty(temp1) Then
-                    folders.Add(temp1)
+                If Not String.IsNullOrEmpty(remainingPath) Then
+                    folders.Add(remainingPath)
                 End If
 
             End If
@@ -183,10 +183,10 @@ Partial Module modMain
 
         ' Source images are read from under this folder, joined with relativePath and the Files
         ' value.
-        destinationRootFolder = frmMain.txtSrcImages.Text
+        sourceRootFolder = frmMain.txtSrcImages.Text
 
         'Setup the validator
-        If Not destinationRootFolder.EndsWith("\") Then destinationRootFolder = destinationRootFolder & "\"
+        If Not sourceRootFolder.EndsWith("\") Then sourceRootFolder = sourceRootFolder & "\"
 
         historicalIndexImageValidator = New HistoricalIndexImageValidator()
 
@@ -218,26 +218,22 @@ Partial Module modMain
         ' Val reads only a leading number: "12a" gives 12, and a non-numeric value gives 0.
         If Not IsDBNull(dr("Page")) Then pageNumber = Val(dr("Page") & "")
 
-        imageFolder = imageFolder & tempNumber
+        imageFolder = imageFolder & indexRelativePath
         ' CreateDirectory also creates any missing intermediate folders of the path.
         If Not Directory.Exists(imageFolder) Then Directory.CreateDirectory(imageFolder)
 
         'Now we need to copy the image to the destination based on the user's request
-        If System.IO.File.Exists(destinationRootFolder & relativePath & filePath) Then
+        If System.IO.File.Exists(sourceRootFolder & relativePath & filePath) Then
             ' The destination keeps the padded counter name, not the source file name.
-            StoreHistoricalIndexImage(destinationRootFolder & relativePath & filePath, imageFolder & "\" & fileName, copyOrMove)
+            StoreHistoricalIndexImage(sourceRootFolder & relativePath & filePath, imageFolder & "\" & fileName, copyOrMove)
 
             'Now we can set the historical index image values
             historicalIndexImageValidator.setIndexListingID(indexListingID)
             historicalIndexImageValidator.setFileName(fileName)
-            historicalIndexImageValidator.setRelativePath(tempNumber)
+            historicalIndexImageValidator.setRelativePath(indexRelativePath)
             historicalIndexImageValidator.setPageNumber(pageNumber)
 
-            Dim tempHistoricalIndexImage As New Domain.HistoricalIndexImage()
-
-            tempHistoricalIndexImage = historicalIndexImageValidator.Validate()
-
-            ConversionStorage.DataController.HistoricalIndexImages.StoreHistoricalIndexImage(tempHistoricalIndexImage)
+            ConversionStorage.DataController.HistoricalIndexImages.StoreHistoricalIndexImage(historicalIndexImageValidator.Validate())
 
         End If
 
@@ -393,12 +389,11 @@ Partial Module modMain
         Dim doc As Domain.Document
         Dim inst As Domain.DocumentInstrument
         Dim docID As Integer = 0
-        Dim tempDocNum As String = "Unknown"
         Dim log As New Domain.ConversionLog()
         Dim images() As String
         Dim imagePath As String
 
-        log.DocNumber = tempDocNum
+        log.DocNumber = "Unknown"
         log.ConversionSection = ConversionSections.Birth.ToString()
 
         Dim departmentID As Integer = 0
@@ -456,9 +451,8 @@ Partial Module modMain
                 newKey.DocumentID = log.DocNumber
                 newKey.Department = "Birth"
                 newKey.AttachmentID = String.Empty
-                Dim tmp As ConversionKey = newKey
 
-                ConversionStorage.DataController.ConversionKeyProvider.StoreConversionKey(tmp)
+                ConversionStorage.DataController.ConversionKeyProvider.StoreConversionKey(newKey)
 
                 inst = documentValidator.ValidateDocInstrument(docID)
 
@@ -540,12 +534,11 @@ Partial Module modMain
         Dim doc As Domain.Document
         Dim inst As Domain.DocumentInstrument
         Dim docID As Integer = 0
-        Dim tempDocNum As String = "Unknown"
         Dim log As New Domain.ConversionLog()
         Dim images() As String
         Dim imagePath As String
 
-        log.DocNumber = tempDocNum
+        log.DocNumber = "Unknown"
         log.ConversionSection = ConversionSections.Death.ToString()
 
         Dim departmentID As Integer = 0
@@ -613,9 +606,8 @@ Partial Module modMain
                 newKey.DocumentID = log.DocNumber
                 newKey.Department = "Death"
                 newKey.AttachmentID = String.Empty
-                Dim tmp As ConversionKey = newKey
 
-                ConversionStorage.DataController.ConversionKeyProvider.StoreConversionKey(tmp)
+                ConversionStorage.DataController.ConversionKeyProvider.StoreConversionKey(newKey)
 
                 inst = documentValidator.ValidateDocInstrument(docID)
 
