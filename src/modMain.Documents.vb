@@ -116,16 +116,12 @@ Partial Module modMain
         Dim cmdDest As New SqlCommand
         Dim cmdText As New Odbc.OdbcCommand
         Dim i As Integer
-        Dim odaText As New Odbc.OdbcDataAdapter
         Dim rdr As OleDbDataReader
-        Dim rdrText As Odbc.OdbcDataReader
-        Dim dtText As New DataTable
         Dim query As String
         Dim oda As New OleDbDataAdapter()
         Dim dt1 = New DataTable()
 
         Dim maxRowCount As Integer
-        Dim conversionLogs As New List(Of ConversionLog)
         Dim docID As Integer
         Dim instrID As Integer
 

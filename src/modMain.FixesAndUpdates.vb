@@ -225,14 +225,11 @@ Partial Module modMain
     Public Sub UpdateMortgageReg(ByVal conSrc As OleDb.OleDbConnection, ByVal conDest As SqlConnection)
         Dim cmdSource As New OleDb.OleDbCommand
         Dim cmdDest As New SqlCommand
-        Dim adp As New Odbc.OdbcDataAdapter
         Dim rdr As OleDb.OleDbDataReader
         Dim sQuery As String
-        Dim dt As New DataTable
         Dim iDoc As Integer
         Dim adapter_T As New OleDb.OleDbDataAdapter()
         Dim dtOlap As New DataTable()
-        Dim dtCategoryLogs As New List(Of ConversionLog)
 
         cmdSource.Connection = conSrc
         cmdDest.Connection = conDest
@@ -283,7 +280,6 @@ Partial Module modMain
         Dim dtInstruments As New DataTable()
         Dim newCodes As Dictionary(Of String, String)
         Dim finalCount As Integer
-        Dim dtUpdates As New List(Of ConversionLog)
         Dim cmdRef As OleDb.OleDbCommand
         Dim rdrRef As OleDb.OleDbDataReader
 
@@ -372,15 +368,10 @@ Partial Module modMain
         Dim cmdSource As New OleDb.OleDbCommand
         Dim cmdDest As New SqlCommand
         Dim cmdText As New Odbc.OdbcCommand
-        Dim adp_T As New OleDb.OleDbDataAdapter
         Dim adpText As New Odbc.OdbcDataAdapter()
-        Dim rdr As OleDb.OleDbDataReader
         Dim rdrText As Odbc.OdbcDataReader
         Dim sQuery As String
         Dim dt As New DataTable
-        Dim dt_T As New DataTable
-        Dim tDoc As Integer
-        Dim dtUpdates As New List(Of ConversionLog)
 
         cmdSource.Connection = conSrc
         cmdDest.Connection = conDest
@@ -393,7 +384,6 @@ Partial Module modMain
         rdrText = cmdText.ExecuteReader()
         While rdrText.Read
             Dim adp_Doc As New SqlClient.SqlDataAdapter
-            Dim rdr_Doc As SqlClient.SqlDataReader
             Dim dt_Doc As New DataTable
             Dim docNum As String = rdrText!DocNumber
             Dim doc As Document

@@ -18,7 +18,6 @@ Partial Module modMain
         For Each im In images
             Dim currentimage = im.FileName
             Dim docid As Integer = im.DocID
-            Dim RelativePath As String = im.RelativePath
             Dim page As Integer = im.PageNumber
             ' The destination keeps the source file name unchanged.
             Dim newname As String = im.FileName

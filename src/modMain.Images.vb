@@ -187,7 +187,6 @@ Partial Module modMain
 
             Dim pageCount As Integer = Val(dr(sImagePageNumberField) & "")
             Dim fileName As String = String.Empty
-            Dim fileCount As Integer = 0
 
             If Not (My.Settings.SplitTiffsInAdvance = "Yes" Or frmMain.txtTiffsSplit.Text = "Yes") Then
                 If Not String.IsNullOrEmpty(sImageFileField) Then
@@ -324,7 +323,6 @@ Partial Module modMain
         Dim totalCount As Integer
         Dim currentCount As Integer = 0
         Dim sql As String
-        Dim logs As New List(Of ConversionStorage.Domain.ConversionLog)
         Dim res As New ImageRedactions
         mWarning = False
         Dim srcPath As String = frmMain.txtSrcImages.Text & String.Empty
@@ -502,7 +500,6 @@ Partial Module modMain
             Dim imageFile As String = String.Empty
 
             Dim docID As Integer = 0
-            Dim imgFileID As Integer = 0
 
             Dim startPage As Integer = 0
 
@@ -557,23 +554,20 @@ Partial Module modMain
     Sub SetAndMoveImages(ByVal img As ConversionStorage.Domain.Image, ByVal src As String, ByVal dest As String, ByVal con As SqlClient.SqlConnection, ByVal cpymv As GlobalMethods.CopyOrMoveImage)
         Dim origFileName As String = img.FileName
         Dim docID As Integer = img.DocID
-        Dim relPath As String = img.RelativePath
         Dim pageNum As Integer = img.PageNumber
         ' The file keeps its source name at the destination.
         Dim newFile As String = img.FileName
 
-        Dim file1 As String = origFileName
-
         If Not Directory.Exists(dest) Then Directory.CreateDirectory(dest)
         If Not src.EndsWith("\") Then src &= "\"
         ' When the source file is missing, nothing is copied and no image row is stored.
-        If File.Exists(src & file1) Then
+        If File.Exists(src & origFileName) Then
             If cpymv = CopyOrMoveImage.Move Then
 
                 Try
                     ' File.Move throws when the target exists. The exception is logged and the
                     ' source stays in place.
-                    File.Move(src & file1, dest & "\" & newFile)
+                    File.Move(src & origFileName, dest & "\" & newFile)
                 Catch ex As Exception
                     ' Any other failure leaves no file at the destination: it is logged with its
                     ' cause and no image row is stored.
@@ -588,7 +582,7 @@ Partial Module modMain
                 Try
                     ' With overwrite False, an existing target throws and is kept; only the log
                     ' records it.
-                    File.Copy(src & file1, dest & "\" & newFile, False)
+                    File.Copy(src & origFileName, dest & "\" & newFile, False)
                 Catch ex As Exception
                     If Not File.Exists(dest & "\" & newFile) Then
                         frmMain.WriteLogEntry(newFile & " image file not placed: " & ex.Message)
@@ -599,12 +593,12 @@ Partial Module modMain
             Else
                 If File.Exists(dest & "\" & newFile) Then
                     Try
-                        File.Copy(src & file1, dest & "\" & newFile, True)
+                        File.Copy(src & origFileName, dest & "\" & newFile, True)
                     Catch ex As Exception
                         frmMain.WriteLogEntry("Overwriting file " & newFile)
                     End Try
                 Else
-                    File.Copy(src & file1, dest & "\" & newFile, True)
+                    File.Copy(src & origFileName, dest & "\" & newFile, True)
                 End If
             End If
             ' The image row is stored and the page count recalculated only when no row exists for

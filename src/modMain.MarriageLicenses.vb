@@ -41,7 +41,6 @@ Partial Module modMain
             doc.setRecordingDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, logTemplate)
 
             'DEPARTMENT
-            Dim deptidstring = "Marriage"
             ' The department is looked up by name in the destination database, so that name must
             ' already exist there.
             Dim deptid = GetDepartmentID(conDest, "Marriage")

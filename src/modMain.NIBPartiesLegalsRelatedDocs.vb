@@ -519,7 +519,6 @@ Partial Module modMain
                         End If
                     End If
 
-                    Dim util2 As New Util
                     Dim patternProvider As New PatternProvider(ResolutionModes.Default)
 
                     'Generating the unique key for the legal
@@ -607,9 +606,7 @@ Partial Module modMain
     Public Sub ProcessRelatedToDocs(dr As OleDbDataReader, con As System.Data.SqlClient.SqlConnection, cntr As Integer, ttl As Integer, logs As List(Of ConversionStorage.Domain.ConversionLog))
         Dim instrNum As String
         Dim newDocId As Integer = 0
-        Dim relDoc As String = String.Empty
         Dim relDocId As Integer = 0
-        Dim conversionLog As ConversionLog
         Dim relatedDocImage As RelatedDocsValidator
         Dim relDocImage As ConversionStorage.Domain.RelatedDocument
         relatedDocImage = New RelatedDocsValidator
@@ -642,9 +639,7 @@ Partial Module modMain
     Public Sub ProcessRelatedDocs(dr As OleDbDataReader, con As System.Data.SqlClient.SqlConnection, cntr As Integer, ttl As Integer, logs As List(Of ConversionStorage.Domain.ConversionLog))
         Dim instrNum As String
         Dim newDocId As Integer = 0
-        Dim relDoc As String = String.Empty
         Dim relDocId As Integer = 0
-        Dim conversionLog As ConversionLog
         Dim relatedDocImage As RelatedDocsValidator
         Dim relDocImage As ConversionStorage.Domain.RelatedDocument
         relatedDocImage = New RelatedDocsValidator
@@ -708,7 +703,7 @@ Partial Module modMain
 
         Do While rs.Read
             rowCnt += 1
-            Dim legalID = ProcessMarriageLicense(rs, conDest, rowCnt, itemCount, logs)
+            ProcessMarriageLicense(rs, conDest, rowCnt, itemCount, logs)
         Loop
         rs.Close()
         cmdSrc.Dispose()

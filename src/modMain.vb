@@ -935,7 +935,6 @@ Partial Module modMain
         Dim total As Integer
 
         Dim currDoc As Integer = 0
-        Dim currImage As Integer = 0
 
         Dim logs As New List(Of ConversionStorage.Domain.ConversionLog)
 

@@ -25,8 +25,6 @@ Public Class ImageRedactions
         Dim red As New AnnotationBrush(Color.Black)
         Dim xmp As New Formatters.XmpFormatter
         Dim cmd As New OleDbCommand
-        Dim da As New OleDbDataAdapter
-        Dim dt As New DataTable
 
 
         cmd.Connection = _connection

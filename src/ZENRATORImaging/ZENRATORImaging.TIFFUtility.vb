@@ -126,11 +126,7 @@ Public Class TIFFUtility
     ''' </summary>
     Public Sub ProcessMultipageFilesInAdvance(ByVal dr As OleDbDataReader, ByVal con As SqlConnection, ByVal imageFolder As String, ByVal imageDest As String, ByVal Dept As String, ByVal iDept As Integer, ByVal count As Integer, ByVal ttl As Integer)
         Dim DocId As Integer = 0
-        Dim hasmultipages As Integer = 0
         Dim PageCount As Integer = 0
-        Dim parentId As String = String.Empty
-        Dim Ext As String = String.Empty
-        Dim imgFolder As String = String.Empty
         Dim imgFileName As String
         Try
             'get information out of the recordset
@@ -152,9 +148,7 @@ Public Class TIFFUtility
             DocId = GlobalMethods.GetDocID(con, docnum, iDept)
             ' The page count read from the record is replaced by the stored page count plus one.
             PageCount = GlobalMethods.GetDocPages(con, DocId) + 1
-            Ext = imgFileName
 
-            Dim filename As String = ""
             Dim sourcedir As String = String.Empty
             Dim destdir As String = String.Empty
             ' Without imageDest the pages go beside the source under src\date\docnum; with it they
