@@ -20,15 +20,15 @@ Partial Module modMain
                         currentCount As Integer, totalCount As Integer, logs As List(Of ConversionLog), instMap As Dictionary(Of String, String))
         Dim docID As Integer
         Dim validator As New DocumentsValidator()
-        Dim relatedProcessed As Boolean 'Flag to indicate that related doc has been processed
-        Dim cloneDocID As String 'Primary Doc number
+        Dim hasCovenant As Boolean 'Set when the row has a covenant number: its copy is made and linked
+        Dim cloneDocNum As String 'Doc number of the covenant copy
         Dim instrument As String = String.Empty
         Dim instCode As String = String.Empty
         Dim conKey As ConversionKey
         Dim clog As New ConversionLog() With {.DocNumber = "Unknown",
                                               .ConversionSection = ConversionSections.Documents.ToString()}
-        relatedProcessed = False
-        cloneDocID = String.Empty
+        hasCovenant = False
+        cloneDocNum = String.Empty
         Try
 
             Dim docNum As String = GetDataField(dr, "InstrID")
@@ -139,8 +139,7 @@ Partial Module modMain
                 ' An instrument code that is not in instMap throws at this point, so the whole
                 ' record is logged as an exception and skipped.
                 instrument = instMap.Item(instCode)
-                Dim isRestricted As Boolean = False
-                validator.setInstrumentCode(conDest, instrument, isRestricted, logs, clog)
+                validator.setInstrumentCode(conDest, instrument, False, logs, clog)
             End If
 
             'Figure out the departmentID
@@ -157,9 +156,9 @@ Partial Module modMain
                 ' When a covenant number is present, it takes priority over AltInstrID as the file
                 ' number. It also triggers a linked covenant copy after the main document is
                 ' stored.
-                cloneDocID = covNumber
+                cloneDocNum = covNumber
                 validator.setFileNumber(covNumber, logs, clog)
-                relatedProcessed = True
+                hasCovenant = True
             ElseIf Not IsDBNull(dr.Item(fileNumberField)) Then
                 Dim fileNumber As String = GetDataField(dr, fileNumberField) & ""
                 validator.setFileNumber(fileNumber, logs, clog)
@@ -243,9 +242,9 @@ Partial Module modMain
             ' the SVQ department with no receipt and an empty file number, so the fee is not
             ' counted twice. It is made only when the original was stored, as it links to it.
             Dim cloneDoc As ConversionStorage.Domain.Document
-            If relatedProcessed AndAlso docID > 0 Then
+            If hasCovenant AndAlso docID > 0 Then
                 cloneDoc = New ConversionStorage.Domain.Document With
-                            {.DocNum = cloneDocID,
+                            {.DocNum = cloneDocNum,
                              .RecDateTime = doc.RecDateTime,
                              .DocDate = doc.DocDate,
                              .Charged = doc.Charged,
@@ -281,7 +280,7 @@ Partial Module modMain
 
                     ' The covenant number is zero-padded to 10 characters for the key. For
                     ' example, "1234" becomes "0000001234".
-                    conKey = New ConversionKey With {.DocID = newCloneDocID, .DocumentID = cloneDocID.PadLeft(10, "0"c), .Department = "SVQ", .AttachmentID = String.Empty}
+                    conKey = New ConversionKey With {.DocID = newCloneDocID, .DocumentID = cloneDocNum.PadLeft(10, "0"c), .Department = "SVQ", .AttachmentID = String.Empty}
                     ConversionKeyProvider.StoreConversionKey(conKey)
 
                     Dim coveredInst As New DocumentInstrument
@@ -408,7 +407,7 @@ Partial Module modMain
         Dim docCount As Integer = 0
         Dim deptID As Integer = GetDepartmentID(conDest, "NIB")
         Dim instID As Integer = GetInstID(conDest, "NIB")
-        Dim legalID As Integer
+        Dim subdivisionID As Integer
 
         ' The import mode comes from the form. If neither Move nor CopySkip is selected, images
         ' are copied with overwrite.
@@ -427,23 +426,21 @@ Partial Module modMain
             Dim platCode As String = dr.Item("PlatCode") & ""
 
             'Make sure subdivision exists in the DB
-            legalID = GetSubIDByCode(conDest, platCode)
+            subdivisionID = GetSubIDByCode(conDest, platCode)
 
             Dim block As String = dr.Item(legalBlockField) & ""
-            If legalID = 0 Then
-            End If
             ' The block is cut to its first 7 characters.
             If block.Length > 7 Then
                 block = block.Substring(0, 7)
             End If
             ' Image rows for a plat are indexed under "P-" followed by the plat index.
-            Dim companyID As String = "P-" & plat
+            Dim indexID As String = "P-" & plat
 
             'Check the doc index
             sStatement = "SELECT * FROM tblDocuments WHERE DocTypeID = 'RODNIB' AND IndexID = ? ORDER BY Sequence"
             cmdSrcImg.CommandText = sStatement
             cmdSrcImg.Parameters.Clear()
-            cmdSrcImg.Parameters.AddWithValue("@IndexID", companyID)
+            cmdSrcImg.Parameters.AddWithValue("@IndexID", indexID)
             Dim drImg As OleDbDataReader = cmdSrcImg.ExecuteReader()
             Dim docID As Integer
             Dim docNum As String = String.Empty
@@ -493,7 +490,7 @@ Partial Module modMain
                         'Create legal
                         Dim legal As New Legal
                         legal.DocID = docID
-                        legal.SubdivisionID = legalID
+                        legal.SubdivisionID = subdivisionID
                         legal.Block = block
                         legal.LegalSort = 1
                         legal.Notes = legDesc
@@ -508,7 +505,7 @@ Partial Module modMain
 
                         If Not imageFolder.EndsWith("\") Then imageFolder &= "\"
 
-                        Dim DocVolume As Object = drImg(sImageFileField) & ""
+                        Dim multiPageFile As String = drImg(sImageFileField) & ""
                         ' A null AcquireDate fails this image row's conversion; it is logged below.
                         Dim DocDate As Date = drImg("AcquireDate")
                         Dim iDocPageCount As Integer = Val(drImg(sImagePageNumberField) & "")
@@ -521,11 +518,11 @@ Partial Module modMain
 
                         ' The multi-page TIFF is split into page files in a subfolder named after the
                         ' new document number, starting at page 1.
-                        zenratorTIFFUtil.SplitMultiPageTiff(imageFolder & "\" & DocVolume,
+                        zenratorTIFFUtil.SplitMultiPageTiff(imageFolder & "\" & multiPageFile,
                                                     docNum, 1, imageFolder & "\" & docNum)
                         ' The source multi-page file is deleted only when the option is checked, and
                         ' only after the split.
-                        If frmMain.chkDeleteMultipage.Checked Then System.IO.File.Delete(imageFolder & "\" & DocVolume)
+                        If frmMain.chkDeleteMultipage.Checked Then System.IO.File.Delete(imageFolder & "\" & multiPageFile)
 
                         sStatement = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
                         cmdDest.CommandText = sStatement

@@ -119,7 +119,7 @@ Partial Module modMain
         Dim rdr As OleDbDataReader
         Dim query As String
         Dim oda As New OleDbDataAdapter()
-        Dim dt1 = New DataTable()
+        Dim dt = New DataTable()
 
         Dim maxRowCount As Integer
         Dim docID As Integer
@@ -137,8 +137,8 @@ Partial Module modMain
         cmdSrc.CommandText = query
         oda.SelectCommand = cmdSrc
         ' The table fill only supplies the row count. The reader below runs the same query again.
-        oda.Fill(dt1)
-        maxRowCount = dt1.Rows.Count
+        oda.Fill(dt)
+        maxRowCount = dt.Rows.Count
         i = 0
 
         rdr = cmdSrc.ExecuteReader()

@@ -96,34 +96,32 @@ Partial Module modMain
                         ' The image base name is the part of srcFolder after its first backslash,
                         ' e.g. "Scans\B0012" gives "B0012". Page 7 is then named "B0012-0007.tif".
                         ' Numbers above 9999 simply grow past four digits.
-                        Dim imgBW As String = srcFolder.Substring(srcFolder.IndexOf("\") + 1, srcFolder.Length - (srcFolder.IndexOf("\") + 1))
-                        Dim iName As String = imgBW & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
+                        Dim imgBaseName As String = srcFolder.Substring(srcFolder.IndexOf("\") + 1, srcFolder.Length - (srcFolder.IndexOf("\") + 1))
+                        Dim iName As String = imgBaseName & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
                         Dim imgval As New ImagesValidator()
                         imgval.setDocID(doc)
                         imgval.setPageNumber(i)
                         imgval.setFileName(iName)
                         imgval.setRelativePath(destPath)
-                        Dim imgModelin As New Image()
-                        imgModelin = imgval.Validate()
+                        Dim imgModel As Image = imgval.Validate()
                         ' A page whose split file is missing is skipped, and numbering continues.
                         If (File.Exists(sSourceFolder & iName)) Then
-                            SetAndMoveImages(imgModelin, sSourceFolder, destFolder & destPath, con, GlobalMethods.CopyOrMoveImage.Move)
+                            SetAndMoveImages(imgModel, sSourceFolder, destFolder & destPath, con, GlobalMethods.CopyOrMoveImage.Move)
                         End If
 
                     Next i
                 Else
-                    Dim imgBW As String = srcFolder.Substring(srcFolder.IndexOf("\") + 1, srcFolder.Length - (srcFolder.IndexOf("\") + 1))
-                    Dim iName As String = imgBW & "-" & iPages.ToString.PadLeft(4, "0"c) & ".tif"
+                    Dim imgBaseName As String = srcFolder.Substring(srcFolder.IndexOf("\") + 1, srcFolder.Length - (srcFolder.IndexOf("\") + 1))
+                    Dim iName As String = imgBaseName & "-" & iPages.ToString.PadLeft(4, "0"c) & ".tif"
                     Dim imgval As New ImagesValidator()
                     imgval.setDocID(doc)
                     imgval.setPageNumber(iPages)
                     imgval.setFileName(iName)
                     imgval.setRelativePath(destPath)
-                    Dim imgModelin As New Image()
-                    imgModelin = imgval.Validate()
+                    Dim imgModel As Image = imgval.Validate()
                     ' A single-page file keeps its source name on disk but is stored under the
                     ' numbered iName. It honours the user's move/copy choice.
-                    SetAndMoveImages(imgModelin, (sSourceFolder & imgName), destFolder & destPath, con, action)
+                    SetAndMoveImages(imgModel, (sSourceFolder & imgName), destFolder & destPath, con, action)
                 End If
             End If
         Next
@@ -228,8 +226,8 @@ Partial Module modMain
         Dim rdr As OleDb.OleDbDataReader
         Dim sQuery As String
         Dim iDoc As Integer
-        Dim adapter_T As New OleDb.OleDbDataAdapter()
-        Dim dtOlap As New DataTable()
+        Dim adapter As New OleDb.OleDbDataAdapter()
+        Dim dtRegistrations As New DataTable()
 
         cmdSource.Connection = conSrc
         cmdDest.Connection = conDest
@@ -237,9 +235,9 @@ Partial Module modMain
         ' number. The fee query in UpdateDocsFromImageOnly excludes these same rows.
         sQuery = "SELECT Reference AS RefNo, InstrID, FeeID, ReceiptID FROM dbo.tblCshReceiptDetails WHERE (NOT (Reference IS NULL)) AND (LEN(Reference) > 1) AND (FeeID = N'MAMTC')"
         cmdSource.CommandText = sQuery
-        adapter_T.SelectCommand = cmdSource
-        adapter_T.Fill(dtOlap)
-        Dim finalCount As Integer = dtOlap.Rows.Count()
+        adapter.SelectCommand = cmdSource
+        adapter.Fill(dtRegistrations)
+        Dim finalCount As Integer = dtRegistrations.Rows.Count()
         Dim currentCount As Integer = 0
         rdr = cmdSource.ExecuteReader()
         While (rdr.Read)
@@ -298,13 +296,13 @@ Partial Module modMain
         currentCount = 0
         While rdrText.Read()
             currentCount += 1
-            Dim oldCode2 As String = ""
-            Dim newCode2 As String = ""
-            oldCode2 = rdrText("OldCode")
-            newCode2 = rdrText("NewCode") & ""
+            Dim oldCode As String = ""
+            Dim newCode As String = ""
+            oldCode = rdrText("OldCode")
+            newCode = rdrText("NewCode") & ""
             ' Dictionary.Add throws on a repeated OldCode, so the mapping file must list each old
             ' code once. A NULL NewCode maps the old code to an empty one.
-            newCodes.Add(oldCode2, newCode2)
+            newCodes.Add(oldCode, newCode)
         End While
         rdrText.Close()
 
@@ -525,11 +523,11 @@ Partial Module modMain
                 End If
             End If
 
-            docVal.setReturnTo((Trim(oName)), True, logs, objLog)
-            docVal.setReturnAdd1((Trim(oAdd1)), True, logs, objLog)
-            docVal.setReturnAdd2((Trim(oAdd2)), True, logs, objLog)
-            docVal.setReturnCity((Trim(oCity)), True, logs, objLog)
-            docVal.setReturnState((Trim(oState)), True, logs, objLog)
+            docVal.setReturnTo(Trim(oName), True, logs, objLog)
+            docVal.setReturnAdd1(Trim(oAdd1), True, logs, objLog)
+            docVal.setReturnAdd2(Trim(oAdd2), True, logs, objLog)
+            docVal.setReturnCity(Trim(oCity), True, logs, objLog)
+            docVal.setReturnState(Trim(oState), True, logs, objLog)
             docVal.setReturnZip(Trim(oZip), True, logs, objLog)
             docVal.setPages(GetDataField(dr, pagesField), False, logs, objLog)
 
@@ -553,8 +551,7 @@ Partial Module modMain
                 ' ends this document with no insert. Receipt rows already stored before a later
                 ' failure stay in place.
                 instCode = instMap.Item(oldCode)
-                Dim allowMulti As Boolean = False
-                docVal.setInstrumentCode(conDest, instCode, allowMulti, logs, objLog)
+                docVal.setInstrumentCode(conDest, instCode, False, logs, objLog)
             End If
             instrID = GetInstIDByCode(conDest, instCode)
             docVal.setNotes(GetDataField(dr, docNotesField), logs, objLog)
@@ -569,8 +566,7 @@ Partial Module modMain
                 paid = True
             Else
                 If (Not IsDBNull(dr.Item(fileNumberField))) Then
-                    Dim sTempString As String = GetDataField(dr, fileNumberField) & ""
-                    docVal.setNotes("Mortgage Registration Number: " & sTempString, logs, objLog)
+                    docVal.setNotes("Mortgage Registration Number: " & GetDataField(dr, fileNumberField), logs, objLog)
                 End If
             End If
 
