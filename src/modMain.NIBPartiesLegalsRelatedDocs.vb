@@ -24,22 +24,22 @@ Partial Module modMain
         cmdDestination.Connection = conDest
         cmdSrcDocuments.Connection = conSrcImg
         Dim deptID As Integer
-        Dim instID As Integer = 0
+        Dim docCount As Integer = 0
         ' Department and instrument IDs are looked up once per call, not per image row.
         deptID = GlobalMethods.GetDepartmentID(conDest, "NIB")
         Dim instrumentID As Integer = GlobalMethods.GetInstID(conDest, "NIB")
         Dim qry As String
         Dim newDocName As String = String.Empty
-        Dim condo As String
+        Dim description As String
         Dim legalSec As String
         Dim numPages As Integer
         Dim recordDate As Date
         Dim docImage As ConversionStorage.Domain.Image
-        Dim fileName As Object
+        Dim fileName As String
         Dim legalTwp As String
         Dim legalRge As String
-        Dim sDestFolder As String
-        Dim legalImage As ConversionStorage.Domain.Legal
+        Dim sSrcFolder As String
+        Dim legal As ConversionStorage.Domain.Legal
         Dim newDoc As Document
         Dim newDocInst As DocumentInstrument
         Dim resourcePath As String
@@ -57,12 +57,12 @@ Partial Module modMain
         Try
             ' Source images are indexed as "U-" plus the unplat index, so an UnplatIndex of 152 is
             ' looked up as IndexID "U-152".
-            Dim sottr As String = dr("UnplatIndex").ToString() & ""
+            Dim unplatIndex As String = dr("UnplatIndex").ToString() & ""
 
-            Dim origDocNum As String = "U-" & sottr
+            Dim indexID As String = "U-" & unplatIndex
 
             Dim drImages As OleDbDataReader
-            Dim session As Integer
+            Dim newDocID As Integer
             legalSec = dr(legalSecField) & ""
             legalTwp = dr(legalTwpField) & ""
             legalRge = dr(legalRgeField) & ""
@@ -88,7 +88,7 @@ Partial Module modMain
 
 
             cmdSrcDocuments.CommandText = qry
-            cmdSrcDocuments.Parameters.AddWithValue("@IndexID", origDocNum)
+            cmdSrcDocuments.Parameters.AddWithValue("@IndexID", indexID)
 
 
             drImages = cmdSrcDocuments.ExecuteReader
@@ -96,18 +96,18 @@ Partial Module modMain
 
             Do While drImages.Read
                 Try
-                    session = 0
+                    newDocID = 0
                     ' The next NIB number is one more than the count of NIB documents already stored.
                     ' It is recomputed for every row, after the previous insert, so 41 existing
-                    ' documents give instID 42 and the name "NIB0000042".
+                    ' documents give docCount 42 and the name "NIB0000042".
                     qry = "SELECT COUNT(*) FROM Documents WHERE DocNumber LIKE 'NIB%'"
 
                     cmdDestination.CommandText = qry
-                    instID = Val(cmdDestination.ExecuteScalar & "") + 1
-                    newDocName = instID.ToString()
+                    docCount = Val(cmdDestination.ExecuteScalar & "") + 1
+                    newDocName = docCount.ToString()
                     newDocName = "NIB" & newDocName.PadLeft(7, "0"c)
                     ' The image row's Description becomes the notes on the legal record.
-                    condo = drImages("Description") & ""
+                    description = drImages("Description") & ""
 
                     'Insert Document Record
                     GlobalMethods.UpdateStatus("Converting NIB Unplat Doc " & newDocName, False)
@@ -123,11 +123,11 @@ Partial Module modMain
                     ' Child records are written only when the insert reports at least one row. The new
                     ' key is read back right after it, before any other insert on this connection.
                     If InsertDocRecord(conDest, newDoc) > 0 Then
-                        session = GlobalMethods.GetNewRecordID(conDest, "Documents")
+                        newDocID = GlobalMethods.GetNewRecordID(conDest, "Documents")
                         'Insert Document Instrument Record
 
                         newDocInst = New DocumentInstrument
-                        newDocInst.DocumentId = session
+                        newDocInst.DocumentId = newDocID
                         newDocInst.InstrumentId = instrumentID
                         newDocInst.Book = String.Empty
                         newDocInst.Page = String.Empty
@@ -135,25 +135,25 @@ Partial Module modMain
 
                         DocumentInstruments.StoreDocumentInstrument(newDocInst)
 
-                        GlobalMethods.InsertEventLogs(conDest, session, newDocName, 1, 0)
+                        GlobalMethods.InsertEventLogs(conDest, newDocID, newDocName, 1, 0)
                         'Insert Legal Record
-                        legalImage = New ConversionStorage.Domain.Legal
-                        legalImage.DocID = session
-                        legalImage.Sec = legalSec
-                        legalImage.Twp = legalTwp
-                        legalImage.Rge = legalRge
-                        legalImage.LegalSort = 1
-                        legalImage.Notes = condo
-                        legals.StoreLegal(legalImage)
+                        legal = New ConversionStorage.Domain.Legal
+                        legal.DocID = newDocID
+                        legal.Sec = legalSec
+                        legal.Twp = legalTwp
+                        legal.Rge = legalRge
+                        legal.LegalSort = 1
+                        legal.Notes = description
+                        legals.StoreLegal(legal)
                         'Insert Images
 
                         tiff = New ZENRATORImaging.TIFFUtility
 
 
                         'Reset path
-                        sDestFolder = frmMain.txtSrcImages.Text
-                        If Not sDestFolder.EndsWith("\") Then
-                            sDestFolder &= "\"
+                        sSrcFolder = frmMain.txtSrcImages.Text
+                        If Not sSrcFolder.EndsWith("\") Then
+                            sSrcFolder &= "\"
                         End If
 
                         fileName = drImages(sImageFileField) & ""
@@ -163,14 +163,14 @@ Partial Module modMain
                         ' In .NET format strings "\\" writes a literal backslash, so an AcquireDate of
                         ' 7 March 2015 gives "2015\3\7". Month and day are not zero padded, so the
                         ' image folders must be named the same way.
-                        sDestFolder &= Format(recordDate, "yyyy\\M\\d")
+                        sSrcFolder &= Format(recordDate, "yyyy\\M\\d")
 
 
-                        tiff.SplitMultiPageTiff(sDestFolder & "\" & fileName, newDocName, 1, sDestFolder & "\" & newDocName)
+                        tiff.SplitMultiPageTiff(sSrcFolder & "\" & fileName, newDocName, 1, sSrcFolder & "\" & newDocName)
 
                         ' The multipage source is deleted only after it has been split.
                         If frmMain.chkDeleteMultipage.Checked Then
-                            IO.File.Delete(sDestFolder & "\" & fileName)
+                            IO.File.Delete(sSrcFolder & "\" & fileName)
                         End If
 
                         qry = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -181,7 +181,7 @@ Partial Module modMain
                         ' A null resource_path still yields "\Images\", because concatenation with &
                         ' treats Nothing as an empty string.
                         resourcePath = cmdDestination.ExecuteScalar & "\Images\"
-                        dirInfo = New IO.DirectoryInfo(sDestFolder & "\" & newDocName)
+                        dirInfo = New IO.DirectoryInfo(sSrcFolder & "\" & newDocName)
 
                         'Move/Copy the images
 
@@ -191,13 +191,13 @@ Partial Module modMain
                             ' comes from PageCount, not from the files found on disk.
                             docImage.FileName = newDocName & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
                             docImage.PageNumber = i
-                            docImage.DocID = session
+                            docImage.DocID = newDocID
                             ' This path is fixed and matches defaultRecordDate (1/1/1800), not the
                             ' AcquireDate used to find the source file, so every NIB page goes into
                             ' the same destination folder.
                             docImage.RelativePath = "NIB\1800\1\1"
 
-                            SetAndMoveImages(docImage, sDestFolder & "\" & newDocName, resourcePath & docImage.RelativePath, conDest, copyOrMove)
+                            SetAndMoveImages(docImage, sSrcFolder & "\" & newDocName, resourcePath & docImage.RelativePath, conDest, copyOrMove)
                             ' Only an empty folder is removed, so it stays for as long as any page
                             ' file is left in it.
                             If dirInfo.GetFiles.Count = 0 Then
@@ -207,7 +207,7 @@ Partial Module modMain
                     End If
                 Catch ex As Exception
                     ' A failing image row is logged, and the index's next image rows are still converted.
-                    ConversionLogWriter.LogException(session, newDocName, GlobalMethods.ConversionSections.Documents, "Exception occurred converting NIB unplat document", ex, GlobalMethods.EventType.Exception)
+                    ConversionLogWriter.LogException(newDocID, newDocName, GlobalMethods.ConversionSections.Documents, "Exception occurred converting NIB unplat document", ex, GlobalMethods.EventType.Exception)
                 End Try
             Loop
             drImages.Close()
@@ -318,7 +318,7 @@ Partial Module modMain
         Dim recId As Integer
         Dim instrNum As String
         Dim sortOrder As Integer
-        Dim partyImage As Party
+        Dim party As Party
         Dim additionalNames As String
         Dim origNames As String
         Dim exceptionLog As ConversionLog
@@ -340,12 +340,11 @@ Partial Module modMain
             pv.setSortOrder(sortOrder)
             pv.setPartyType(typ)
             pv.setDocID(recId)
-            partyImage = New Party
-            partyImage = pv.Validate()
+            party = pv.Validate()
             GlobalMethods.UpdateStatus("Converting " & typ.ToString() & " parties for doc " & instrNum, currentCount, totalCount, False)
             ' A party that fails validation comes back as Nothing and is not stored.
-            If Not partyImage Is Nothing Then
-                Parties.StoreParty(partyImage)
+            If Not party Is Nothing Then
+                Parties.StoreParty(party)
 
             End If
         Catch ex As Exception
@@ -419,7 +418,7 @@ Partial Module modMain
         Dim lotFrom As String
         Dim lotTo As String
         Dim lotsList As List(Of String)
-        Dim newLegal As LegalsValidator
+        Dim legalValidator As LegalsValidator
         Dim legalSort As Integer
         Dim legalsList As List(Of ConversionStorage.Domain.Legal)
         Dim logger As ConversionLogWriter
@@ -430,7 +429,7 @@ Partial Module modMain
         logs = New List(Of ConversionLog)()
         logger = New ConversionLogWriter(GlobalMethods.ConversionSections.Documents)
         legalsList = New List(Of ConversionStorage.Domain.Legal)
-        Dim UtilImage As New Util
+        Dim lotUtil As New Util
         Dim lot As String
         Dim parcel As String
         Try
@@ -449,18 +448,17 @@ Partial Module modMain
                 lotTo = lotFrom
             End If
 
-            lotsList = New List(Of String)()
-            lotsList = UtilImage.GetLotRange(lotFrom, lotTo)
+            lotsList = lotUtil.GetLotRange(lotFrom, lotTo)
             ' A lot range gives one legal per lot; a row without one gives one legal with its raw lot.
             If lotsList.Count = 0 Then lotsList.Add(Nothing)
             For Each rangeLot As String In lotsList
 
-                newLegal = New LegalsValidator
+                legalValidator = New LegalsValidator
                 instrNum = GlobalMethods.GetDataField(dr, "InstrID")
                 ' Legals are matched to documents through GetKeyId with "Recording", while parties
                 ' and related documents use the overload without it.
                 newDocId = GlobalMethods.GetKeyId(conDest, instrNum, "Recording")
-                newLegal.setDocID(newDocId)
+                legalValidator.setDocID(newDocId)
                 conversionLog.DocID = newDocId
                 conversionLog.DocNumber = instrNum
                 lot = ""
@@ -471,12 +469,12 @@ Partial Module modMain
                 End If
                 If rangeLot IsNot Nothing Then lot = rangeLot
 
-                newLegal.setSubdivisionID(GlobalMethods.GetSubIDByCode(conDest, GlobalMethods.GetDataField(dr, legalSubdivisionField)))
-                newLegal.setBlock(GlobalMethods.GetDataField(dr, legalBlockField), True, logs, conversionLog)
-                newLegal.setLot(lot, True, logs, conversionLog)
-                newLegal.setTwp(GlobalMethods.GetDataField(dr, legalTwpField), True, logs, conversionLog)
-                newLegal.setRge(GlobalMethods.GetDataField(dr, legalRgeField), True, logs, conversionLog)
-                newLegal.setSec(GlobalMethods.GetDataField(dr, legalSecField), True, logs, conversionLog)
+                legalValidator.setSubdivisionID(GlobalMethods.GetSubIDByCode(conDest, GlobalMethods.GetDataField(dr, legalSubdivisionField)))
+                legalValidator.setBlock(GlobalMethods.GetDataField(dr, legalBlockField), True, logs, conversionLog)
+                legalValidator.setLot(lot, True, logs, conversionLog)
+                legalValidator.setTwp(GlobalMethods.GetDataField(dr, legalTwpField), True, logs, conversionLog)
+                legalValidator.setRge(GlobalMethods.GetDataField(dr, legalRgeField), True, logs, conversionLog)
+                legalValidator.setSec(GlobalMethods.GetDataField(dr, legalSecField), True, logs, conversionLog)
                 Dim qrt As String = String.Empty
                 Dim nw As String
                 Dim ne As String
@@ -523,13 +521,13 @@ Partial Module modMain
 
                     'Generating the unique key for the legal
                     Dim key As Long = patternProvider.GetPattern(legalstr).ToInt64()
-                    newLegal.setLegal(legalstr, True, logs, conversionLog)
-                    newLegal.setLegalCompare(key)
+                    legalValidator.setLegal(legalstr, True, logs, conversionLog)
+                    legalValidator.setLegalCompare(key)
                 End If
-                newLegal.setCustom1(GlobalMethods.GetDataField(dr, legal1Field), True, logs, conversionLog)
-                newLegal.setCustom2(GlobalMethods.GetDataField(dr, ""), True, logs, conversionLog)
-                newLegal.setCustom3(GlobalMethods.GetDataField(dr, ""), True, logs, conversionLog)
-                newLegal.setNotes(GlobalMethods.GetDataField(dr, legalNotesField))
+                legalValidator.setCustom1(GlobalMethods.GetDataField(dr, legal1Field), True, logs, conversionLog)
+                legalValidator.setCustom2(GlobalMethods.GetDataField(dr, ""), True, logs, conversionLog)
+                legalValidator.setCustom3(GlobalMethods.GetDataField(dr, ""), True, logs, conversionLog)
+                legalValidator.setNotes(GlobalMethods.GetDataField(dr, legalNotesField))
 
                 parcel = String.Empty
                 ' When a parcel is present, setNotes is called a second time with "PARCEL: " and
@@ -538,17 +536,17 @@ Partial Module modMain
                     parcel = Trim(dr("Parcel"))
                     If Not String.IsNullOrEmpty(parcel) Then
                         parcel = "PARCEL: " & parcel
-                        newLegal.setNotes(parcel)
+                        legalValidator.setNotes(parcel)
                     End If
                 End If
 
                 ' The legal sort number continues after the legals already stored for the
                 ' document, so source order decides it.
                 legalSort = GlobalMethods.getLegalSort(conDest, newDocId) + 1
-                newLegal.setLegalSort(legalSort)
+                legalValidator.setLegalSort(legalSort)
 
                 GlobalMethods.UpdateStatus("Converting legals for doc " & instrNum, currentCount, totalCount, False)
-                Dim legalRecord = newLegal.Validate()
+                Dim legalRecord = legalValidator.Validate()
                 If Not IsNothing(legalRecord) Then
                     legals.StoreLegal(legalRecord)
                 End If
@@ -607,30 +605,29 @@ Partial Module modMain
         Dim instrNum As String
         Dim newDocId As Integer = 0
         Dim relDocId As Integer = 0
-        Dim relatedDocImage As RelatedDocsValidator
-        Dim relDocImage As ConversionStorage.Domain.RelatedDocument
-        relatedDocImage = New RelatedDocsValidator
+        Dim relatedDocValidator As RelatedDocsValidator
+        Dim relatedDoc As ConversionStorage.Domain.RelatedDocument
+        relatedDocValidator = New RelatedDocsValidator
         Try
             instrNum = GlobalMethods.GetDataField(dr, relatedDocField)
             newDocId = GlobalMethods.GetKeyId(con, instrNum)
-            'Setting the new Doc Id into the related documents image
-            relatedDocImage.setDocID(newDocId)
+            'Setting the new Doc Id into the related documents validator
+            relatedDocValidator.setDocID(newDocId)
             'Looking for the related doc number in the destination database
-            relatedDocImage.setRelatedDocNumber(GlobalMethods.GetDataField(dr, relatedDocIdField))
-            relDocImage = New ConversionStorage.Domain.RelatedDocument
-            relDocImage = relatedDocImage.Validate
+            relatedDocValidator.setRelatedDocNumber(GlobalMethods.GetDataField(dr, relatedDocIdField))
+            relatedDoc = relatedDocValidator.Validate
             ' A link from no converted document or to no number is not stored; it is logged.
-            If relDocImage Is Nothing Then
+            If relatedDoc Is Nothing Then
                 GlobalMethods.WriteConversionLog(newDocId, instrNum, GlobalMethods.GetDataField(dr, relatedDocIdField), String.Empty, String.Empty, String.Empty, "Related document link not stored", GlobalMethods.ConversionSections.RelatedDocs.ToString(), GlobalMethods.EventType.Validation.ToString())
                 Return
             End If
-            relDocId = GlobalMethods.GetKeyId(con, relDocImage.RelatedDocNumber)
+            relDocId = GlobalMethods.GetKeyId(con, relatedDoc.RelatedDocNumber)
             If relDocId > 0 Then
-                relDocImage.RelatedDocID = relDocId
-                relDocImage.RelatedDocNumber = String.Empty
+                relatedDoc.RelatedDocID = relDocId
+                relatedDoc.RelatedDocNumber = String.Empty
             End If
             GlobalMethods.UpdateStatus("Converting related documents for " & instrNum, cntr, ttl, False)
-            relatedDocs.StoreRelatedDoc(relDocImage)
+            relatedDocs.StoreRelatedDoc(relatedDoc)
         Catch ex As Exception
             ConversionLogWriter.LogException(newDocId, instrNum, GlobalMethods.ConversionSections.RelatedDocs, "Exception occurred writing related document", ex, GlobalMethods.EventType.Exception)
         End Try
@@ -640,34 +637,33 @@ Partial Module modMain
         Dim instrNum As String
         Dim newDocId As Integer = 0
         Dim relDocId As Integer = 0
-        Dim relatedDocImage As RelatedDocsValidator
-        Dim relDocImage As ConversionStorage.Domain.RelatedDocument
-        relatedDocImage = New RelatedDocsValidator
+        Dim relatedDocValidator As RelatedDocsValidator
+        Dim relatedDoc As ConversionStorage.Domain.RelatedDocument
+        relatedDocValidator = New RelatedDocsValidator
         Try
             ' The document is taken from InstrFromID and the related document from InstrToID.
             ' ProcessRelatedToDocs reads the same two columns the other way round.
             instrNum = GlobalMethods.GetDataField(dr, relatedDocIdField)
             newDocId = GlobalMethods.GetKeyId(con, instrNum)
-            'Setting the new Doc Id into the related documents image
-            relatedDocImage.setDocID(newDocId)
+            'Setting the new Doc Id into the related documents validator
+            relatedDocValidator.setDocID(newDocId)
             'Looking for the related doc number in the destination database
-            relatedDocImage.setRelatedDocNumber(GlobalMethods.GetDataField(dr, relatedDocField))
-            relDocImage = New ConversionStorage.Domain.RelatedDocument
-            relDocImage = relatedDocImage.Validate
+            relatedDocValidator.setRelatedDocNumber(GlobalMethods.GetDataField(dr, relatedDocField))
+            relatedDoc = relatedDocValidator.Validate
             ' A link from no converted document or to no number is not stored; it is logged.
-            If relDocImage Is Nothing Then
+            If relatedDoc Is Nothing Then
                 GlobalMethods.WriteConversionLog(newDocId, instrNum, GlobalMethods.GetDataField(dr, relatedDocField), String.Empty, String.Empty, String.Empty, "Related document link not stored", GlobalMethods.ConversionSections.RelatedDocs.ToString(), GlobalMethods.EventType.Validation.ToString())
                 Return
             End If
             ' When the related number resolves to a destination document, only its ID is kept and
             ' the number is cleared. Otherwise the number text alone is stored.
-            relDocId = GlobalMethods.GetKeyId(con, relDocImage.RelatedDocNumber)
+            relDocId = GlobalMethods.GetKeyId(con, relatedDoc.RelatedDocNumber)
             If relDocId > 0 Then
-                relDocImage.RelatedDocID = relDocId
-                relDocImage.RelatedDocNumber = String.Empty
+                relatedDoc.RelatedDocID = relDocId
+                relatedDoc.RelatedDocNumber = String.Empty
             End If
             GlobalMethods.UpdateStatus("Converting related documents for " & instrNum, cntr, ttl, False)
-            relatedDocs.StoreRelatedDoc(relDocImage)
+            relatedDocs.StoreRelatedDoc(relatedDoc)
         Catch ex As Exception
             ConversionLogWriter.LogException(newDocId, instrNum, GlobalMethods.ConversionSections.RelatedDocs, "Exception occurred writing related document", ex, GlobalMethods.EventType.Exception)
         End Try
