@@ -84,8 +84,7 @@ Partial Module modMain
             lic.setLicenseNumber(licenseNumber)
             lic.setRecordedDate(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, Nothing, Nothing)
 
-            Dim newLic As New ConversionStorage.Domain.MarriageLicense
-            newLic = lic.Validate
+            Dim newLic As ConversionStorage.Domain.MarriageLicense = lic.Validate
 
             ConversionStorage.DataController.MarriageLicense.StoreLicenses(newLic)
             ' Read right after StoreLicenses so the ID returned is the one for this license.
@@ -109,8 +108,7 @@ Partial Module modMain
             logTemplate.Comment = "Exception occurred writing marriage license record"
             logTemplate.ConversionSection = GlobalMethods.ConversionSections.Marriage.ToString
             logTemplate.Type = GlobalMethods.EventType.Exception.ToString
-            Dim logItem = logTemplate
-            logs.Add(logItem)
+            logs.Add(logTemplate)
         End Try
 
         ' Final flush. It catches the exception entry above and any entries the party, groom and
@@ -298,8 +296,7 @@ Partial Module modMain
                 vp1.setDateEnded(getDataFieldAsDateTime(dr, ""))
             End If
 
-            Dim newParty1 As New MarriageParty
-            newParty1 = vp1.Validate
+            Dim newParty1 As MarriageParty = vp1.Validate
             parties.Add(newParty1)
 
             ' The party must be stored before its parents, because the parents need the party's
@@ -318,8 +315,7 @@ Partial Module modMain
             partyParent1FatherVal.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
             partyParent1FatherVal.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
 
-            Dim partyParent1Father = New MarriagePartyParent()
-            partyParent1Father = partyParent1FatherVal.Validate
+            Dim partyParent1Father As MarriagePartyParent = partyParent1FatherVal.Validate
             partyParents.Add(partyParent1Father)
 
             ' mother p1 
@@ -330,8 +326,7 @@ Partial Module modMain
             partyParent1MotherVal.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
             partyParent1MotherVal.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
 
-            Dim partyParent1Mother = New MarriagePartyParent()
-            partyParent1Mother = partyParent1MotherVal.Validate
+            Dim partyParent1Mother As MarriagePartyParent = partyParent1MotherVal.Validate
             partyParents.Add(partyParent1Mother)
 
             If partyParents.Any Then
@@ -376,61 +371,60 @@ Partial Module modMain
             ' Marriage Party Parents
             Dim partyParents As New List(Of MarriagePartyParent)
             'Party 2
-            Dim vp1 As New MarriagePartiesValidator
-            vp1.setLicenseID(licenseId)
+            Dim vp2 As New MarriagePartiesValidator
+            vp2.setLicenseID(licenseId)
             'PARTYTYPE
-            vp1.setType(MarriagePartiesValidator.Type.Groom)
+            vp2.setType(MarriagePartiesValidator.Type.Groom)
             'PARTY1NAME  - Last, First Middle - 
-            vp1.setFirstName(GetDataField(dr, marriageParty2FirstNameField), True, logs, logTemplate)
-            vp1.setMiddleName(GetDataField(dr, marriageParty2MiddleNameField), True, logs, logTemplate)
-            vp1.setLastName(GetDataField(dr, marriageParty2LastNameField), True, logs, logTemplate)
+            vp2.setFirstName(GetDataField(dr, marriageParty2FirstNameField), True, logs, logTemplate)
+            vp2.setMiddleName(GetDataField(dr, marriageParty2MiddleNameField), True, logs, logTemplate)
+            vp2.setLastName(GetDataField(dr, marriageParty2LastNameField), True, logs, logTemplate)
             'SUFFIX
-            vp1.setSuffix(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setSuffix(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1AKA	
-            vp1.setAltFirstName(GetDataField(dr, ""), True, logs, logTemplate)
-            vp1.setAltMiddleName(GetDataField(dr, ""), True, logs, logTemplate)
-            vp1.setAltLastName(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setAltFirstName(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setAltMiddleName(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setAltLastName(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1SSN9
-            vp1.setSSN(GetDataField(dr, marriageParty2SSNField), True, logs, logTemplate)
+            vp2.setSSN(GetDataField(dr, marriageParty2SSNField), True, logs, logTemplate)
             'BIRTHNAME
-            vp1.setBirthName(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setBirthName(GetDataField(dr, ""), True, logs, logTemplate)
             'MAIDENNAME
-            vp1.setMaidenName(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setMaidenName(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1POB	
-            vp1.setPOB(GetDataField(dr, "GROOMBP"), True, logs, logTemplate)
+            vp2.setPOB(GetDataField(dr, "GROOMBP"), True, logs, logTemplate)
             'BIRTHPLACE
-            vp1.setBirthplace(GetDataField(dr, "GROOMBP"), True, logs, logTemplate)
+            vp2.setBirthplace(GetDataField(dr, "GROOMBP"), True, logs, logTemplate)
             'PARTY1RESSTREET	
-            vp1.setStreet(GetDataField(dr, marriageParty2StreetField), True, logs, logTemplate)
+            vp2.setStreet(GetDataField(dr, marriageParty2StreetField), True, logs, logTemplate)
             'PARTY1RESSCITY
-            vp1.setCity(GetDataField(dr, marriageParty2CityField), True, logs, logTemplate)
+            vp2.setCity(GetDataField(dr, marriageParty2CityField), True, logs, logTemplate)
             'PARTY1RESSSTATE
-            vp1.setState(GetDataField(dr, marriageParty2StateField), conDest, True, logs, logTemplate)
+            vp2.setState(GetDataField(dr, marriageParty2StateField), conDest, True, logs, logTemplate)
             'PARTY1RESSZIP
-            vp1.setZip(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setZip(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1RESSCOUNTY
-            vp1.setResidenceCounty(GetDataField(dr, marriageParty2ResidenceCountyField), True, logs, logTemplate)
+            vp2.setResidenceCounty(GetDataField(dr, marriageParty2ResidenceCountyField), True, logs, logTemplate)
             'PARTY1PRVLICENSECITY	
-            vp1.setPrevMarriageLocation(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setPrevMarriageLocation(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1PRVLICENSEDATE
-            vp1.setApproximateEndDate(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setApproximateEndDate(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1FELONYLOC	
-            vp1.setFelonyLocation(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setFelonyLocation(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1FELONYCRTTYPE	
-            vp1.setCourtType(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setCourtType(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1FELONYDESC
-            vp1.setProofDescription(GetDataField(dr, ""), True, logs, logTemplate)
+            vp2.setProofDescription(GetDataField(dr, ""), True, logs, logTemplate)
             'PARTY1DOB	
-            vp1.setDOB(GetDataField(dr, marriageParty2DOBField))
+            vp2.setDOB(GetDataField(dr, marriageParty2DOBField))
 
             'PARTY1DATEENDED	
             If Not IsDBNull(dr.Item(marriageParty2DateEndedField)) Then
-                vp1.setDateEnded(GetDataField(dr, marriageParty2DateEndedField))
+                vp2.setDateEnded(GetDataField(dr, marriageParty2DateEndedField))
             End If
 
-            Dim newParty1 As New MarriageParty
-            newParty1 = vp1.Validate
-            parties.Add(newParty1)
+            Dim newParty2 As MarriageParty = vp2.Validate
+            parties.Add(newParty2)
 
             ConversionStorage.DataController.MarriageParty.StoreMarriageParties(parties)
 
@@ -445,8 +439,7 @@ Partial Module modMain
             partyParent2FatherVal.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
             partyParent2FatherVal.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
 
-            Dim partyParent2Father = New MarriagePartyParent()
-            partyParent2Father = partyParent2FatherVal.Validate
+            Dim partyParent2Father As MarriagePartyParent = partyParent2FatherVal.Validate
             partyParents.Add(partyParent2Father)
 
             ' mother p2 
@@ -457,8 +450,7 @@ Partial Module modMain
             partyParent2MotherVal.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
             partyParent2MotherVal.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
 
-            Dim partyParent2Mother = New MarriagePartyParent()
-            partyParent2Mother = partyParent2MotherVal.Validate
+            Dim partyParent2Mother As MarriagePartyParent = partyParent2MotherVal.Validate
             partyParents.Add(partyParent2Mother)
 
             If partyParents.Any Then
@@ -510,8 +502,7 @@ Partial Module modMain
             witness1.setState(GetDataField(dr, ""), conDest, True, logs, logTemplate)
             'WITNESS1ZIP
             witness1.setZip(GetDataField(dr, ""), True, logs, logTemplate)
-            Dim newWitness1 As New MarriageWitness
-            newWitness1 = witness1.Validate
+            Dim newWitness1 As MarriageWitness = witness1.Validate
             ' Validate can return Nothing. Such a witness is dropped and no row is written for it.
             If Not IsNothing(newWitness1) Then
                 witnesses.Add(newWitness1)
@@ -531,8 +522,7 @@ Partial Module modMain
             witness2.setState(GetDataField(dr, ""), conDest, True, logs, logTemplate)
             'WITNESS2ZIP
             witness2.setZip(GetDataField(dr, ""), True, logs, logTemplate)
-            Dim newWitness2 As New MarriageWitness
-            newWitness2 = witness2.Validate
+            Dim newWitness2 As MarriageWitness = witness2.Validate
             ' Same as the first witness: a Nothing result from Validate is skipped.
             If Not IsNothing(newWitness2) Then
                 witnesses.Add(newWitness2)
@@ -554,8 +544,7 @@ Partial Module modMain
             witness3.setZip(GetDataField(dr, ""), True, logs, logTemplate)
             'OFFICIALTITLE
             witness3.setTitle(GetDataField(dr, ""), True, logs, logTemplate)
-            Dim newWitness3 As New MarriageWitness
-            newWitness3 = witness3.Validate
+            Dim newWitness3 As MarriageWitness = witness3.Validate
             ' A Nothing result from Validate means no officiant row is written.
             If Not IsNothing(newWitness3) Then
                 witnesses.Add(newWitness3)

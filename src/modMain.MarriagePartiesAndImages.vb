@@ -55,19 +55,19 @@ Partial Module modMain
             Dim prtCount As Integer = dt.Rows.Count
             Dim prtCounter As Integer = 0
 
-            Dim dr2 As OdbcDataReader = oCmd.ExecuteReader
-            While dr2.Read
+            Dim drBride As OdbcDataReader = oCmd.ExecuteReader
+            While drBride.Read
 
                 prtCounter += 1
 
-                Dim brideID As Integer = ProcessMarriageParties(dr2, conDest, prtCounter, prtCount, logs, licenseId,
+                Dim brideID As Integer = ProcessMarriageParties(drBride, conDest, prtCounter, prtCount, logs, licenseId,
                                                                MarriagePartiesValidator.Type.Bride)
                 ' Parents are stored against the ID returned for the bride. If storing the bride
                 ' failed, that ID is 0 and the parents are not stored.
-                If brideID > 0 Then ProcessMarriagePartiesParents(dr2, conDest, prtCounter, prtCount, logs, brideID)
+                If brideID > 0 Then ProcessMarriagePartiesParents(drBride, conDest, prtCounter, prtCount, logs, brideID)
 
             End While
-            dr2.Close()
+            drBride.Close()
 
             '***** BUILD DB COMMAND STATEMENT *****
             strSQL = "SELECT * FROM " &
@@ -83,18 +83,18 @@ Partial Module modMain
             prtCount = dt.Rows.Count
             prtCounter = 0
 
-            Dim dr3 As OdbcDataReader = oCmd.ExecuteReader
-            While dr3.Read
+            Dim drGroom As OdbcDataReader = oCmd.ExecuteReader
+            While drGroom.Read
 
                 prtCounter += 1
 
-                Dim groomID As Integer = ProcessMarriageParties(dr3, conDest, prtCounter, prtCount, logs, licenseId,
+                Dim groomID As Integer = ProcessMarriageParties(drGroom, conDest, prtCounter, prtCount, logs, licenseId,
                                                                MarriagePartiesValidator.Type.Groom)
-                If groomID > 0 Then ProcessMarriagePartiesParents(dr3, conDest, prtCounter, prtCount, logs, groomID)
+                If groomID > 0 Then ProcessMarriagePartiesParents(drGroom, conDest, prtCounter, prtCount, logs, groomID)
 
             End While
 
-            dr3.Close()
+            drGroom.Close()
 
             oCmd.Dispose()
 
@@ -253,10 +253,7 @@ Partial Module modMain
 
             validator.setDivorcedLast30(divorcedLast30, True, logs, prepLog)
 
-            Dim party As ConversionStorage.Domain.MarriageParty = New ConversionStorage.Domain.MarriageParty
-
-            ' The object created on the line above is replaced by the result of Validate.
-            party = validator.Validate()
+            Dim party As ConversionStorage.Domain.MarriageParty = validator.Validate()
 
             ' The ID is read straight after this store, and the parents use it as their party ID.
             ' Keep other inserts from coming between these two calls.
@@ -310,47 +307,43 @@ Partial Module modMain
 
         Try
 
-            Dim validator As MarriagePartyParentsValidator = New MarriagePartyParentsValidator
+            Dim motherValidator As MarriagePartyParentsValidator = New MarriagePartyParentsValidator
 
-            validator.setPartyID(partyID)
-            validator.setType(MarriagePartyParentsValidator.Type.Mother)
-            validator.setFullName(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setFirstName(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setMiddleName(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setLastName(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setMaidenName(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setPOB(GetDataField(dr, ""), conDest, logs, prepLog)
-            validator.setLocation(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setAddress(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setCity(GetDataField(dr, ""), True, logs, prepLog)
-            validator.setState(GetDataField(dr, ""), conDest, True, logs, prepLog)
-            validator.setZip(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setPartyID(partyID)
+            motherValidator.setType(MarriagePartyParentsValidator.Type.Mother)
+            motherValidator.setFullName(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setFirstName(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setMiddleName(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setLastName(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setMaidenName(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setPOB(GetDataField(dr, ""), conDest, logs, prepLog)
+            motherValidator.setLocation(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setAddress(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setCity(GetDataField(dr, ""), True, logs, prepLog)
+            motherValidator.setState(GetDataField(dr, ""), conDest, True, logs, prepLog)
+            motherValidator.setZip(GetDataField(dr, ""), True, logs, prepLog)
 
-            Dim marriageMotherParent As ConversionStorage.Domain.MarriagePartyParent = New ConversionStorage.Domain.MarriagePartyParent
-
-            marriageMotherParent = validator.Validate()
+            Dim marriageMotherParent As ConversionStorage.Domain.MarriagePartyParent = motherValidator.Validate()
 
             appParentCollection.Add(marriageMotherParent)
 
-            Dim validator2 As MarriagePartyParentsValidator = New MarriagePartyParentsValidator
+            Dim fatherValidator As MarriagePartyParentsValidator = New MarriagePartyParentsValidator
 
-            validator2.setPartyID(partyID)
-            validator2.setType(MarriagePartyParentsValidator.Type.Father)
-            validator2.setFullName(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setFirstName(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setMiddleName(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setLastName(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setMaidenName(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setPOB(GetDataField(dr, ""), conDest, logs, prepLog)
-            validator2.setLocation(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setAddress(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setCity(GetDataField(dr, ""), True, logs, prepLog)
-            validator2.setState(GetDataField(dr, ""), conDest, True, logs, prepLog)
-            validator2.setZip(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setPartyID(partyID)
+            fatherValidator.setType(MarriagePartyParentsValidator.Type.Father)
+            fatherValidator.setFullName(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setFirstName(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setMiddleName(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setLastName(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setMaidenName(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setPOB(GetDataField(dr, ""), conDest, logs, prepLog)
+            fatherValidator.setLocation(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setAddress(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setCity(GetDataField(dr, ""), True, logs, prepLog)
+            fatherValidator.setState(GetDataField(dr, ""), conDest, True, logs, prepLog)
+            fatherValidator.setZip(GetDataField(dr, ""), True, logs, prepLog)
 
-            Dim marriageFatherParent As ConversionStorage.Domain.MarriagePartyParent = New ConversionStorage.Domain.MarriagePartyParent
-
-            marriageFatherParent = validator2.Validate()
+            Dim marriageFatherParent As ConversionStorage.Domain.MarriagePartyParent = fatherValidator.Validate()
 
             appParentCollection.Add(marriageFatherParent)
 
@@ -398,8 +391,8 @@ Partial Module modMain
         ' A backslash is appended only when the path is non-empty and does not already end with
         ' one. For example, "C:\Scans" becomes "C:\Scans\", and an empty path stays empty.
         ' Appending String.Empty turns a Nothing value into an empty string.
-        Dim bHasSep As Boolean = Not (String.IsNullOrEmpty(savePath) OrElse savePath.EndsWith("\"))
-        If bHasSep Then savePath &= "\"
+        Dim bNeedsSep As Boolean = Not (String.IsNullOrEmpty(savePath) OrElse savePath.EndsWith("\"))
+        If bNeedsSep Then savePath &= "\"
 
         '***** GET COPY OR MOVE *****
         If frmMain.radMove.Checked Then
