@@ -26,7 +26,6 @@ Partial Module modMain
         Dim docID As Integer
         Dim recDate As Date
         Try
-            Dim oImg As ConversionStorage.Domain.Image
             Dim sLoc1 As String = frmMain.txtSrcImages.Text
             Dim sLoc2 As String
             Dim imgDocID, imgDocTypeID, attachmentID As String
@@ -85,7 +84,6 @@ Partial Module modMain
 
 
             Dim instrumentid As Integer
-            Dim docs As Document
             ' A DocID of 0 means no existing document matched. In that case the document, its
             ' conversion key and its primary instrument are created here from the image ID alone.
             If docID = 0 Then
@@ -141,10 +139,9 @@ Partial Module modMain
                 docu.CreatorID = 1
                 docu.DateCreated = Now()
                 docu.DateModified = Now()
-                docs = docu
                 ' docID is replaced only when the insert reports a row; otherwise it stays 0 and
                 ' the remaining steps run against DocID 0.
-                If InsertDocRecord(conDest, docs) > 0 Then
+                If InsertDocRecord(conDest, docu) > 0 Then
                     docID = GetNewRecordID(conDest, "Documents")
 
                     Dim key As New ConversionKey
@@ -213,8 +210,7 @@ Partial Module modMain
                     ' Pages are numbered in the order GetFiles returns the files, not by their
                     ' names. The third file for attachment "123-45" becomes "123-45-0003.tif".
                     img.FileName = attachmentID & "-" & pgnumber.ToString.PadLeft(4, "0") & ".tif"
-                    oImg = img
-                    imgList.Add(oImg)
+                    imgList.Add(img)
                 Next
             End If
 
@@ -242,16 +238,15 @@ Partial Module modMain
                             Dim imgFileName As String = imgDocID & "-" & index.ToString.PadLeft(4, "0") & ".tif"
                             Dim redacted As Integer = 0
                             If IsRestrictedInstrument(conDest, instrumentid) Then redacted = 1
-                            Dim imgs3 As New ImagesValidator
-                            imgs3.setDocID(docID)
-                            imgs3.setFileName(imgFileName)
-                            imgs3.setPageNumber(index)
-                            imgs3.setRelativePath(lRelPath)
-                            imgs3.setRestrictedFlag(redacted)
-                            Dim imges As New Domain.Image
-                            imges = imgs3.Validate
-                            If Not IsNothing(imges) Then _
-                                SetAndMoveImages(imges, src, destPath & lRelPath, conDest, cpymv)
+                            Dim pageValidator As New ImagesValidator
+                            pageValidator.setDocID(docID)
+                            pageValidator.setFileName(imgFileName)
+                            pageValidator.setPageNumber(index)
+                            pageValidator.setRelativePath(lRelPath)
+                            pageValidator.setRestrictedFlag(redacted)
+                            Dim pageImage As Domain.Image = pageValidator.Validate
+                            If Not IsNothing(pageImage) Then _
+                                SetAndMoveImages(pageImage, src, destPath & lRelPath, conDest, cpymv)
                         Next
 
                         If cpymv = CopyOrMoveImage.Move Then File.Delete(src & fileName)
@@ -331,7 +326,7 @@ Partial Module modMain
         sql = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
         cmdDest.CommandText = sql
         ' A null resource_path leaves just "\Images\"; "D:\Res" gives "D:\Res\Images\".
-        Dim tPath As String = cmdDest.ExecuteScalar & "\Images\"
+        Dim imagesPath As String = cmdDest.ExecuteScalar & "\Images\"
         sql = "SELECT  * FROM tblRedaction WHERE DocTypeID IN ('RODDOCS','RODSVQ') ORDER BY DocTypeID, IndexID, Page"
         cmdSrc.CommandText = sql
         adpt.SelectCommand = cmdSrc
@@ -344,8 +339,8 @@ Partial Module modMain
         Dim indID As String = String.Empty
         Dim docID As Integer = 0
         Dim origDocNumber As String
-        Dim docNumber As String = String.Empty
-        Dim lastImageName As String = String.Empty
+        Dim pageKey As String = String.Empty
+        Dim lastPageKey As String = String.Empty
         Dim page As Integer
         Dim relPath As String
         Dim nImgDT As New DataTable
@@ -360,7 +355,7 @@ Partial Module modMain
             docID = GetKeyId(conDest, origDocNumber)
             page = Val(dr("Page") & "")
             ' This is the per-page grouping key: "0128200716" page 2 gives "0128200716-2".
-            docNumber = origDocNumber & "-" & page.ToString
+            pageKey = origDocNumber & "-" & page.ToString
             Try
                 If docID > 0 Then
                     UpdateStatus("Adding redactions for doc " & origDocNumber, currentCount, totalCount, False)
@@ -368,7 +363,7 @@ Partial Module modMain
                     ' When the page key changes, the rectangles collected so far go to the
                     ' previous page's file, still held in fileName, and the table is emptied. The
                     ' first row skips this because fileName is still empty.
-                    If Not (lastImageName = docNumber OrElse String.IsNullOrEmpty(fileName)) Then res.WriteRedactions(fileName, nImgDT) : nImgDT.Clear()
+                    If Not (lastPageKey = pageKey OrElse String.IsNullOrEmpty(fileName)) Then res.WriteRedactions(fileName, nImgDT) : nImgDT.Clear()
                     relPath = String.Empty
                     ' All pages of a document are taken to share the folder of its first image by
                     ' ImageID.
@@ -379,7 +374,7 @@ Partial Module modMain
                     sql = "SELECT FileName FROM Images WHERE DocID = " & docID & " AND PageNumber = " & page
                     cmdDest.CommandText = sql
                     fileName = cmdDest.ExecuteScalar & ""
-                    fileName = tPath & relPath & "\" & fileName
+                    fileName = imagesPath & relPath & "\" & fileName
                     Dim nRow As DataRow = nImgDT.NewRow
                     nRow("X1") = dr("X1")
                     nRow("X2") = dr("X2")
@@ -390,7 +385,7 @@ Partial Module modMain
                     If Not indID = origDocNumber Then WriteConversionLog(0, origDocNumber, String.Empty, String.Empty, String.Empty, String.Empty, "No document found for redaction on " & origDocNumber, "Redactions", EventType.Exception.ToString)
                     indID = origDocNumber
                 End If
-                lastImageName = docNumber
+                lastPageKey = pageKey
             Catch ex As Exception
                 WriteConversionLog(docID, origDocNumber, String.Empty, String.Empty, ex.Message, String.Empty, "Exception occurred writing redactions", "Redactions", EventType.Exception.ToString)
             End Try
@@ -427,16 +422,16 @@ Partial Module modMain
 
         Dim where As String = String.Empty
         Dim startDoc As String = frmMain.txtStartDoc.Text
-        Dim dt1 As String = frmMain.txtDate.Text
+        Dim startDate As String = frmMain.txtDate.Text
         ' The typed date is normalised to "yyyy-MM-dd 00:00:00", and how it is parsed depends on
         ' the current culture.
-        If Not String.IsNullOrEmpty(dt1) Then dt1 = Format(DateValue(dt1), "yyyy-MM-dd") & " 00:00:00"
+        If Not String.IsNullOrEmpty(startDate) Then startDate = Format(DateValue(startDate), "yyyy-MM-dd") & " 00:00:00"
         If Not String.IsNullOrEmpty(startDoc) Then
             where = " AND DocNumber > ?"
             cmdSrc.Parameters.AddWithValue("@DocNumber", startDoc)
-        ElseIf Not String.IsNullOrEmpty(dt1) Then
+        ElseIf Not String.IsNullOrEmpty(startDate) Then
             where = " AND filedate > ?"
-            cmdSrc.Parameters.AddWithValue("@filedate", dt1)
+            cmdSrc.Parameters.AddWithValue("@filedate", startDate)
         End If
         Dim sql As String = "SELECT tblDocuments.*, ImageFolder FROM tblDocuments INNER JOIN tblDocType ON tblDocuments.DocTypeID = tblDocType.DocTypeID  WHERE tblDocuments.DocTypeID IN('RODDOCS','RODNIB','RODSVQ')" & where & " ORDER BY IndexID"
         cmdSrc.CommandText = sql
@@ -496,14 +491,14 @@ Partial Module modMain
 
         Do While dr.Read
 
-            Dim imageFileKsar As String = String.Empty
+            Dim imageFileName As String = String.Empty
             Dim imageFile As String = String.Empty
 
             Dim docID As Integer = 0
 
             Dim startPage As Integer = 0
 
-            Dim documentLegal As String = String.Empty
+            Dim documentNumber As String = String.Empty
 
             Dim id As String = GetDataField(dr, "publicid")     'field name
             Dim instrnum As String = GetDataField(dr, "instrumentnumber")    'field name
@@ -516,31 +511,30 @@ Partial Module modMain
             ' Instrument number and book are joined directly, then the page follows after a dash:
             ' "2013", "12" and "34" give "201312-34". The same string is the document lookup key
             ' and the subfolder name.
-            documentLegal = $"{instrnum}{bookreel}-{pageframe}"
+            documentNumber = $"{instrnum}{bookreel}-{pageframe}"
 
-            docID = GetDocID(conDest, documentLegal, deptID)
+            docID = GetDocID(conDest, documentNumber, deptID)
             startPage = GetDocPages(conDest, docID) + 1
 
-            imageFileKsar = id & ".tif"
+            imageFileName = id & ".tif"
             imageFile = imagedirectory.Replace("\\192.168.1.5\", src)
 
             ' This cuts the last path segment, so "X:\imgs\2013\a.tif" gives "X:\imgs\2013". A
             ' value without a backslash makes Substring throw.
             imageFile = imageFile.Substring(0, imageFile.LastIndexOf("\"))
-            Dim targ As String = imageFile
 
             ' The per-document folder must exist before the split writes into it.
-            If Not Directory.Exists(imageFile & "\" & documentLegal) Then Directory.CreateDirectory(imageFile & "\" & documentLegal)
+            If Not Directory.Exists(imageFile & "\" & documentNumber) Then Directory.CreateDirectory(imageFile & "\" & documentNumber)
 
-            UpdateStatus("Splitting multi-page image files for doc " & documentLegal, False)
+            UpdateStatus("Splitting multi-page image files for doc " & documentNumber, False)
 
-            If File.Exists(targ & "\" & imageFileKsar) Then
-                TiffUtil.SplitMultiPageTiff(targ & "\" & imageFileKsar, documentLegal, startPage, imageFile & "\" & documentLegal)
+            If File.Exists(imageFile & "\" & imageFileName) Then
+                TiffUtil.SplitMultiPageTiff(imageFile & "\" & imageFileName, documentNumber, startPage, imageFile & "\" & documentNumber)
 
                 ' The multipage original is deleted only when the box is checked, and only after
                 ' the split wrote its first page (an image it cannot open is only logged).
-                If frmMain.chkDeleteMultipage.Checked AndAlso File.Exists(imageFile & "\" & documentLegal & "\" & documentLegal & "-" & startPage.ToString.PadLeft(4, "0"c) & ".tif") Then
-                    File.Delete(targ & "\" & imageFileKsar)
+                If frmMain.chkDeleteMultipage.Checked AndAlso File.Exists(imageFile & "\" & documentNumber & "\" & documentNumber & "-" & startPage.ToString.PadLeft(4, "0"c) & ".tif") Then
+                    File.Delete(imageFile & "\" & imageFileName)
                 End If
             End If
 

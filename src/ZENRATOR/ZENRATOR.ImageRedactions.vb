@@ -73,46 +73,46 @@ Public Class ImageRedactions
         'we cannot change a stored annotation
         'we could, however, store a new version of the map in the db and embed it
         Dim tif As AtalaImage = New AtalaImage(imagePath, 0, Nothing)
-        Dim ctlr As New AnnotateViewer
+        Dim viewer As New AnnotateViewer
 
         Try
             Dim xmp As New Formatters.XmpFormatter
             Dim encoder As New Atalasoft.Imaging.Codec.TiffEncoder(CType(2, Atalasoft.Imaging.Codec.TiffCompression))
 
-            ctlr.Open(imagePath)
+            viewer.Open(imagePath)
 
             'check for layers
-            If ctlr.Annotations.Layers.Count = 0 Then ctlr.Annotations.Layers.Add(New LayerAnnotation)
+            If viewer.Annotations.Layers.Count = 0 Then viewer.Annotations.Layers.Add(New LayerAnnotation)
 
             For Each row As Object In table.Rows
 
                 ' Appending "" turns a null field into an empty string, which Val reads as 0.
-                Dim r1 As Integer = Val(row("X1") & "")
-                Dim r2 As Integer = Val(row("X2") & "")
-                Dim r3 As Integer = Val(row("Y1") & "")
-                Dim r4 As Integer = Val(row("Y2") & "")
+                Dim x1 As Integer = Val(row("X1") & "")
+                Dim x2 As Integer = Val(row("X2") & "")
+                Dim y1 As Integer = Val(row("Y1") & "")
+                Dim y2 As Integer = Val(row("Y2") & "")
 
 
                 Dim rectangle As New RectangleAnnotation(New AnnotationBrush(Color.Black), New AnnotationPen(Color.Black, 1))
                 ' Example: X1=10, X2=110, Y1=20, Y2=70 gives a 100 by 50 box at (10, 20).
-                Dim rectSize As SizeF = New SizeF(r2 - r1, r4 - r3)
-                Dim point As New PointF(r1, r3)
+                Dim rectSize As SizeF = New SizeF(x2 - x1, y2 - y1)
+                Dim point As New PointF(x1, y1)
                 rectangle.Location = point
                 rectangle.Size = rectSize
                 rectangle.Translucent = False
 
-                ctlr.Annotations.Layers(0).Items.Add(rectangle)
+                viewer.Annotations.Layers(0).Items.Add(rectangle)
             Next
             ' Xmp must be set before Save so the annotation packet is written into the re-encoded
             ' TIFF.
-            encoder.Xmp = ctlr.Annotations.Save(xmp)
+            encoder.Xmp = viewer.Annotations.Save(xmp)
             ' The result replaces the file the image was read from: Create empties it first, so no
             ' bytes of a longer original are left after the new image.
             Using imgStream As New IO.FileStream(imagePath, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.Read)
-                encoder.Save(imgStream, ctlr.Image, Nothing)
+                encoder.Save(imgStream, viewer.Image, Nothing)
             End Using
         Finally
-            If Not ctlr Is Nothing Then ctlr.Dispose()
+            If Not viewer Is Nothing Then viewer.Dispose()
             tif.Dispose()
         End Try
     End Sub
