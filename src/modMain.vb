@@ -552,7 +552,7 @@ Partial Module modMain
         While dr.Read
 
             ' process the current instrument
-            PrecessInstruments(dr, conDest)
+            ProcessInstruments(dr, conDest)
         End While
 
         ' The reader is closed before its command is disposed.
@@ -561,7 +561,7 @@ Partial Module modMain
         oleConsrc.Dispose()
         Exit Sub
     End Sub
-    Private Sub PrecessInstruments(ByVal dr As OleDb.OleDbDataReader, ByVal conDest As SqlConnection)
+    Private Sub ProcessInstruments(ByVal dr As OleDb.OleDbDataReader, ByVal conDest As SqlConnection)
 
         ' A new log list is made for each instrument row and stored only when it holds entries.
         Dim logs As New List(Of ConversionStorage.Domain.ConversionLog)
