@@ -16,7 +16,7 @@ Public Class VitalRecordsJobsTests
             INSERT INTO Instruments (Code, Name, DepartmentID) VALUES ('ML', 'Marriage License', 4)")
     End Sub
 
-    ' The first commit maps no birth/death source column, so only the Key filter and the row count
+    ' The program maps no birth/death source column, so only the Key filter and the row count
     ' reach the destination: per row a certificate document, its key, instrument, event and person row.
     ' Deaths queries Death.txt and Births and deaths DEATH.txt; one file serves both.
     <Theory>
