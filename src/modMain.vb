@@ -559,7 +559,6 @@ Partial Module modMain
         dr.Close()
         cmdDest.Dispose()
         oleConsrc.Dispose()
-        Exit Sub
     End Sub
     Private Sub ProcessInstruments(ByVal dr As OleDb.OleDbDataReader, ByVal conDest As SqlConnection)
 
